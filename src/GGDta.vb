@@ -122,8 +122,8 @@ Public Class GGDta
                 Else
                     Dim filename, path, dbpath As String
                     filename = "FendeVo.mdb"
-                    path = IO.Path.Combine(GGlobal.GBasicGBGlobal_definst.GB.G7Path, "ModelDB\" & filename)
-                    dbpath = IO.Path.Combine(GGlobal.GBasicGBGlobal_definst.GB.GPath, "DB\" & filename)
+                    path = IO.Path.Combine(GGlobal.GBasicGBGlobal_definst.GB.G7Path, "ModelDB", filename)
+                    dbpath = IO.Path.Combine(GGlobal.GBasicGBGlobal_definst.GB.GPath, "DB", filename)
                     ' The model database is copied only when the target is absent, so existing
                     ' data is never overwritten. File.Copy throws if the model file is missing,
                     ' and that exception leaves this method.

@@ -5,7 +5,7 @@ Imports GData
 ''' Reads and writes the Counter table through the connection passed in, not GGlobal.MDB.
 ''' </summary>
 Friend Class GMCounter
-    Public Function Find(ByVal Key As GBasic.GBString, ByVal mdb As GBasic.GMDB, ByRef Counter As GData.GCounter) As Boolean
+    Public Function Find(ByVal Key As GBasic.GBString, ByVal mdb As GBasic.GMDB, ByRef Counter As GCounter) As Boolean
         Dim bResult As Boolean
         Dim sSQL As String
         Dim result As GMDBResultSet = Nothing
@@ -27,7 +27,7 @@ Friend Class GMCounter
         If Not result Is Nothing Then result.Close()
         Return bResult
     End Function
-    Public Function Update(ByVal Counter As GData.GCounter, ByVal mdb As GBasic.GMDB, ByVal GCommit As Boolean) As Boolean
+    Public Function Update(ByVal Counter As GCounter, ByVal mdb As GBasic.GMDB, ByVal GCommit As Boolean) As Boolean
         Dim bResult As Boolean
         Dim sSQL As String
 
@@ -43,7 +43,7 @@ Friend Class GMCounter
         If GCommit Then mdb.EndTransaction(bResult)
         Return bResult
     End Function
-    Public Function AddNew(ByVal Counter As GData.GCounter, ByVal mdb As GBasic.GMDB, ByVal GCommit As Boolean) As Boolean
+    Public Function AddNew(ByVal Counter As GCounter, ByVal mdb As GBasic.GMDB, ByVal GCommit As Boolean) As Boolean
         Dim bResult As Boolean
         Dim sSQL As String
 
@@ -74,7 +74,7 @@ Friend Class GMCounter
     ''' <summary>
     ''' Counter must already exist. CValue is taken straight from the column without conversion.
     ''' </summary>
-    Private Sub InitWithResult(ByVal result As GMDBResultSet, ByRef Counter As GData.GCounter)
+    Private Sub InitWithResult(ByVal result As GMDBResultSet, ByRef Counter As GCounter)
         With Counter
             .CKey.SQLToVB(result.rdoColumns("CKey").Value)
             .CValue = result.rdoColumns("CValue").Value

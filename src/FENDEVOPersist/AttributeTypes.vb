@@ -35,7 +35,7 @@ Public MustInherit Class AbstractAttribute
   ''' Builds an attribute from a stored row. Returns Nothing when the text does not parse as the
   ''' stated type, and for binary or unknown types; the caller skips Nothing.
   ''' </summary>
-  Friend Shared Function GetAttributeTree(type As GData.GDeclaration.EAttributeType, key As String, stringValue As String, imageValue As Byte()) As AbstractAttribute
+  Friend Shared Function GetAttributeTree(type As GDeclaration.EAttributeType, key As String, stringValue As String, imageValue As Byte()) As AbstractAttribute
 
     Select Case type
       Case GDeclaration.EAttributeType.EString
@@ -119,7 +119,7 @@ Public Class StringAttribute
     Me.Value = value
   End Sub
 
-  Friend Overrides Function GetAttributeType() As GData.GDeclaration.EAttributeType
+  Friend Overrides Function GetAttributeType() As GDeclaration.EAttributeType
     Return GDeclaration.EAttributeType.EString
   End Function
 
@@ -164,7 +164,7 @@ Public Class ImageAttribute
     Me.Value = value
   End Sub
 
-  Friend Overrides Function GetAttributeType() As GData.GDeclaration.EAttributeType
+  Friend Overrides Function GetAttributeType() As GDeclaration.EAttributeType
     Return GDeclaration.EAttributeType.EImage
   End Function
 
@@ -199,7 +199,7 @@ Public Class IntAttribute
     Me.Value = value
   End Sub
 
-  Friend Overrides Function GetAttributeType() As GData.GDeclaration.EAttributeType
+  Friend Overrides Function GetAttributeType() As GDeclaration.EAttributeType
     Return GDeclaration.EAttributeType.EInt
   End Function
 
@@ -244,7 +244,7 @@ Public Class DecimalAttribute
     Me.Value = value
   End Sub
 
-  Friend Overrides Function GetAttributeType() As GData.GDeclaration.EAttributeType
+  Friend Overrides Function GetAttributeType() As GDeclaration.EAttributeType
     Return GDeclaration.EAttributeType.EDecimal
   End Function
 
@@ -284,7 +284,7 @@ Public Class LongAttribute
     Me.Value = value
   End Sub
 
-  Friend Overrides Function GetAttributeType() As GData.GDeclaration.EAttributeType
+  Friend Overrides Function GetAttributeType() As GDeclaration.EAttributeType
     Return GDeclaration.EAttributeType.ELong
   End Function
 
@@ -315,7 +315,7 @@ Public Class ULongAttribute
     Me.Value = value
   End Sub
 
-  Friend Overrides Function GetAttributeType() As GData.GDeclaration.EAttributeType
+  Friend Overrides Function GetAttributeType() As GDeclaration.EAttributeType
     Return GDeclaration.EAttributeType.EULong
   End Function
 
@@ -349,7 +349,7 @@ Public Class DateAttribute
     Me.Value = value
   End Sub
 
-  Friend Overrides Function GetAttributeType() As GData.GDeclaration.EAttributeType
+  Friend Overrides Function GetAttributeType() As GDeclaration.EAttributeType
     Return GDeclaration.EAttributeType.EDate
   End Function
 
@@ -358,7 +358,7 @@ Public Class DateAttribute
   ''' stored text parses back.
   ''' </summary>
   Friend Overrides Function GetStringValue() As String
-    Return GMoreInfo.GetStringValue(Me.Value, GDeclaration.EMoreInfoType.EDate)
+    Return GMoreInfo.GetStringValue(Me.Value, GData.GDeclaration.EMoreInfoType.EDate)
   End Function
 
   Friend Overrides Function GetImageValue() As Byte()
@@ -384,13 +384,13 @@ Public Class DateTimeAttribute
     Me.Value = value
   End Sub
 
-  Friend Overrides Function GetAttributeType() As GData.GDeclaration.EAttributeType
+  Friend Overrides Function GetAttributeType() As GDeclaration.EAttributeType
     Return GDeclaration.EAttributeType.EDateTime
   End Function
 
   Friend Overrides Function GetStringValue() As String
     ' Uses EDateTime formatting to match the EDateTime parse in GetAttributeTree.
-    Return GMoreInfo.GetStringValue(Me.Value, GDeclaration.EMoreInfoType.EDateTime)
+    Return GMoreInfo.GetStringValue(Me.Value, GData.GDeclaration.EMoreInfoType.EDateTime)
   End Function
 
   Friend Overrides Function GetImageValue() As Byte()
@@ -416,7 +416,7 @@ Public Class BooleanAttribute
     Me.Value = value
   End Sub
 
-  Friend Overrides Function GetAttributeType() As GData.GDeclaration.EAttributeType
+  Friend Overrides Function GetAttributeType() As GDeclaration.EAttributeType
     Return GDeclaration.EAttributeType.EBoolean
   End Function
 
@@ -483,7 +483,7 @@ Public Class BinaryAttribute
     Me.MimeType = mimeType
   End Sub
 
-  Friend Overrides Function GetAttributeType() As GData.GDeclaration.EAttributeType
+  Friend Overrides Function GetAttributeType() As GDeclaration.EAttributeType
     Return GDeclaration.EAttributeType.EBinary
   End Function
 

@@ -10,7 +10,7 @@ Public MustInherit Class Config
   Private _CompanyCode As String
   Private _ACType As GDeclaration.EControlType
 
-  Public Sub New(config As GData.GConfig)
+  Public Sub New(config As GConfig)
     Me._CompanyCode=config.CompanyCode?.Value
     Me._ACType= config.ACType
   end sub
@@ -39,7 +39,7 @@ Public MustInherit Class Config
       Return New Config370(CType(config, G370Config))
     ElseIf config.GetType Is GetType(GHS2Config) Then
       Return New ConfigHS2(CType(config, GHS2Config))
-    Elseif config.ACType = GDeclaration.EControlType.ENone Then
+    Elseif config.ACType = GDeclaration.EControlType.EDTACTNone Then
       return new ConfigNAC(config)
     Else
       Return Nothing

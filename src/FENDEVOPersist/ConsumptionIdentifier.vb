@@ -152,13 +152,13 @@ Public Class ConsumptionIdentifier
     ''' <param name="ticketItemId">Id of the ticket item to be checked</param>
     ''' <param name="mdb">FES database connection</param>
     ''' <returns>Identification information of the ticket item</returns>
-    Public Shared Function Retrieve(ByVal partner As GData.GPartner, ByVal ticketItemId As String,
+    Public Shared Function Retrieve(ByVal partner As GPartner, ByVal ticketItemId As String,
                                     ByVal mdb As GBasic.GMDB) As ConsumptionIdentifier
         ' Returns Nothing when the ticket item or its order item cannot be read. MainIdentifier
         ' stays Nothing unless a matching ticket of the main order item is found.
         Dim rc As ConsumptionIdentifier = Nothing
-        Dim gOrderItem As New GData.GOrderItem
-        Dim gTicketItem As New GData.GTicketItem
+        Dim gOrderItem As New GOrderItem
+        Dim gTicketItem As New GTicketItem
         If Not MOrderItem.GetTicketItemData(partner, New GBasic.GBString(ticketItemId), mdb, gOrderItem, gTicketItem) Then
             Return Nothing
         End If
@@ -179,14 +179,14 @@ Public Class ConsumptionIdentifier
         ' no main identifier is looked up; items without identification are skipped as well.
         If gTicketItem.IdentificationType <> GDeclaration.EIdentificationType.ENone _
             And gOrderItem.MainOrderItemID.Value <> "0" Then
-            Dim tickets As New GBasic.GGenericCollection(Of GData.GTicketItem)
-            Dim orderItems As New GData.GOrderItem
+            Dim tickets As New GBasic.GGenericCollection(Of GTicketItem)
+            Dim orderItems As New GOrderItem
             ' Searches the tickets of the main order item within the same order. The first ticket
             ' with the same identification text and type becomes the main identifier. A failed
             ' query or no match leaves MainIdentifier Nothing.
             If MOrderItem.GetTicketItemsFromOrderItem(gOrderItem.Order_InternalRef, gOrderItem.MainOrderItemID,
                                                       mdb, tickets) Then
-                For Each tick As GData.GTicketItem In tickets
+                For Each tick As GTicketItem In tickets
                     If tick.Identification.Value = gTicketItem.Identification.Value AndAlso
                             tick.IdentificationType = gTicketItem.IdentificationType AndAlso
                             MOrderItem.GetOrderItem(partner, gOrderItem.OrderItemID, mdb, orderItems) Then

@@ -20,7 +20,7 @@ Namespace FENDEVOPersist
 
             Dim result = New PublishedTicket(gGTicket)
 
-            If depth = PersistenceDepthEnum.All Then
+            If depth = PersistenceDepthEnum.FullObjectTree Then
                 Dim gProperties = gGTicket.GetProperties(mdb)
 
                 ' GetProperties may return Nothing, which leaves the property list empty.

@@ -107,7 +107,7 @@ Namespace FENDEVOPersist
                 ._isSubItem = dbItem.MainOrderItemID.Value <> "0"
 
                 ' Load Attributes
-                If depth = PersistenceDepthEnum.Full Then
+                If depth = PersistenceDepthEnum.FullObjectTree Then
                     Dim attrs As GGenericCollection(Of GOrderItemAttribute) = Nothing
                     ' A failed lookup throws with the global error. A Nothing collection just
                     ' means no attributes.
@@ -141,7 +141,7 @@ Namespace FENDEVOPersist
                 ' Emptied even when depth is not Full, so a shallow load never shows ticket
                 ' entries.
                 ticket.TicketItems.Clear()
-                If depth = PersistenceDepthEnum.Full Then
+                If depth = PersistenceDepthEnum.FullObjectTree Then
                     Dim items As List(Of GTicketItem) = Nothing
                     ' Ticket entries are found by the order's internal reference together with the
                     ' item id.
@@ -155,7 +155,7 @@ Namespace FENDEVOPersist
             End If
 
             ' SubItems - only for parent
-            If depth = PersistenceDepthEnum.Full Then
+            If depth = PersistenceDepthEnum.FullObjectTree Then
                 ' Only top-level items load children, and children are themselves sub-items. The
                 ' loaded tree is therefore at most two levels deep, and the recursion always ends.
                 If dbItem.MainOrderItemID.Value = "0" Then

@@ -6,7 +6,7 @@ Namespace FENDEVOPersist
 ''' </summary>
 Public MustInherit Class AbstractIdentification
 
-  Public Shared Function GetIdentificationTree(ByVal ticketItem As GData.GTicketItem) As AbstractIdentification
+  Public Shared Function GetIdentificationTree(ByVal ticketItem As GTicketItem) As AbstractIdentification
     ' Or does not short-circuit, so Identification.Value is read even when the type is ENone;
     ' ticketItem.Identification must not be Nothing. Empty identification text yields Nothing, the
     ' same as no identification.

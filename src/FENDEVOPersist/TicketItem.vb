@@ -59,7 +59,7 @@ Public Class TicketItem
 
 #Region "SharedFn"
 
-  Public Shared Function UpdateCancelationData(ByVal partner As GData.GPartner, ByVal ticketItemId As String, ByVal mdb As GBasic.GMDB, ByVal commit As Boolean) As Boolean
+  Public Shared Function UpdateCancelationData(ByVal partner As GPartner, ByVal ticketItemId As String, ByVal mdb As GBasic.GMDB, ByVal commit As Boolean) As Boolean
     Return MOrderItem.SetCancelationData(partner, New GBString(ticketItemId), mdb, commit)
   End Function
 
@@ -68,7 +68,7 @@ Public Class TicketItem
   ''' empty Attributes list. A failed attribute query is not reported and also leaves the list
   ''' empty.
   ''' </summary>
-  Friend Shared Function GetTicketItemTree(ByVal ticketItem As GData.GTicketItem, ByVal depth As PersistenceDepthEnum,
+  Friend Shared Function GetTicketItemTree(ByVal ticketItem As GTicketItem, ByVal depth As PersistenceDepthEnum,
                                            ByVal mdb As GBasic.GMDB) As TicketItem
     Dim rc As New TicketItem
     With rc
@@ -84,11 +84,11 @@ Public Class TicketItem
       .ErrorMessage = ticketItem.ErrorMessage.Value
       .TicketNumber = ticketItem.TicketNumber
       .IntegrationStatus = ticketItem.IntegrationStatus
-      Dim aAttributes As New GBasic.GGenericCollection(Of GData.GTicketItemAttribute)
-      If depth = PersistenceDepthEnum.FurtherDepth Then
+      Dim aAttributes As New GBasic.GGenericCollection(Of GTicketItemAttribute)
+      If depth = PersistenceDepthEnum.FullObjectTree Then
         If ticketItem.GetAllAttributes(mdb, aAttributes) Then
           If Not aAttributes Is Nothing Then
-            For Each aAttribute As GData.GTicketItemAttribute In aAttributes
+            For Each aAttribute As GTicketItemAttribute In aAttributes
               Dim absAttr As AbstractAttribute = AbstractAttribute.GetAttributeTree(aAttribute.Type,
                                                                                     aAttribute.AKey.Value,
                                                                                     aAttribute.StringValue.Value,

@@ -1,0 +1,60 @@
+Imports System.IO
+Imports Microsoft.Data.Sqlite
+Imports Xunit
+
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
+''' <summary>
+''' Does the installer's part for each test: a new data folder (GPATH) and install folder (G7PATH),
+''' the model database made from the shipped schema, the message file; then the library starts
+''' as a caller starts it. The library keeps its init state in shared fields, so they are cleared
+''' first: each test starts a fresh library on a fresh database.
+''' </summary>
+Public Module Library
+    Public GPath As String
+    Public G7Path As String
+
+    Public Sub Install()
+        Dim root = Path.Combine(Path.GetTempPath(), "fendevo-" & Guid.NewGuid().ToString("N"))
+        GPath = Path.Combine(root, "g")
+        G7Path = Path.Combine(root, "g7")
+        Directory.CreateDirectory(Path.Combine(GPath, "INI"))
+        Directory.CreateDirectory(Path.Combine(GPath, "DB"))
+        Directory.CreateDirectory(Path.Combine(G7Path, "Message"))
+        CreateDatabase(Path.Combine(G7Path, "ModelDB", "FendeVo.mdb"))
+        File.Copy(Path.Combine(AppContext.BaseDirectory, "Message", "GMGDTA.mdb"), Path.Combine(G7Path, "Message", "GMGDTA.mdb"))
+        Environment.SetEnvironmentVariable("GPATH", GPath)
+        Environment.SetEnvironmentVariable("G7PATH", G7Path)
+        GGDta.DisconnectDB()
+        For Each flag In {"_bInit", "_bInitBase", "_bInitFromWebService", "_DSN"}
+            GetType(GGDta).GetField(flag, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).SetValue(Nothing, Nothing)
+        Next
+        GDataProxy.Reset()
+    End Sub
+
+    ''' <summary>Installs, then starts the library with GGDta.Init.</summary>
+    Public Sub Start()
+        Install()
+        Assert.True(GGDta.Init())
+    End Sub
+
+    Public Sub CreateDatabase(file As String)
+        Directory.CreateDirectory(Path.GetDirectoryName(file))
+        Using connection As New SqliteConnection("Data Source=" & file)
+            connection.Open()
+            Using command = connection.CreateCommand()
+                command.CommandText = IO.File.ReadAllText(Path.Combine(AppContext.BaseDirectory, "ModelDB", "FENDEVO.sql"))
+                command.ExecuteNonQuery()
+            End Using
+        End Using
+    End Sub
+
+    ''' <summary>Writes a plain INI file under GPATH\INI.</summary>
+    Public Sub WriteIni(name As String, ParamArray lines As String())
+        File.WriteAllLines(Path.Combine(GPath, "INI", name), lines)
+    End Sub
+
+    Public Function S(value As String) As GBasic.GBString
+        Return New GBasic.GBString(value)
+    End Function
+End Module
