@@ -1,0 +1,35 @@
+Imports System.IO
+Imports FendeVo
+Imports Microsoft.Data.Sqlite
+
+''' <summary>
+''' A caller of the library: installs it in a new folder (the model database made from the shipped
+''' schema, the message file), starts it, and runs its main jobs on data it makes.
+''' </summary>
+Module Program
+    Function Main() As Integer
+        Dim root = Path.Combine(Path.GetTempPath(), "fendevo-example-" & Guid.NewGuid().ToString("N"))
+        Dim g7 = Path.Combine(root, "g7")
+        Directory.CreateDirectory(Path.Combine(g7, "ModelDB"))
+        Directory.CreateDirectory(Path.Combine(g7, "Message"))
+        Using connection As New SqliteConnection("Data Source=" & Path.Combine(g7, "ModelDB", "FendeVo.mdb"))
+            connection.Open()
+            Using command = connection.CreateCommand()
+                command.CommandText = File.ReadAllText(Path.Combine(AppContext.BaseDirectory, "ModelDB", "FENDEVO.sql"))
+                command.ExecuteNonQuery()
+            End Using
+        End Using
+        File.Copy(Path.Combine(AppContext.BaseDirectory, "Message", "GMGDTA.mdb"), Path.Combine(g7, "Message", "GMGDTA.mdb"))
+        Environment.SetEnvironmentVariable("GPATH", Path.Combine(root, "g"))
+        Environment.SetEnvironmentVariable("G7PATH", g7)
+
+        If Not GGDta.Init() Then
+            Console.WriteLine("Init failed")
+            Return 1
+        End If
+        Dim mdb As New GBasic.GMDB
+        GGDta.ConnectDB(mdb)
+        Console.WriteLine("Started on DSN {0}, database {1}", GGDta.DSN, GGDta.GetVersion(mdb))
+        Return 0
+    End Function
+End Module
