@@ -30,6 +30,9 @@ Module Program
         Dim mdb As New GBasic.GMDB
         GGDta.ConnectDB(mdb)
         Console.WriteLine("Started on DSN {0}, database {1}", GGDta.DSN, GGDta.GetVersion(mdb))
+
+        Dim config As GConfig = Nothing
+        Console.WriteLine("Company C1: default configuration {0}, read back as {1}", GGDta.GetConfig(New GBasic.GBString("C1"), config), FENDEVOPersist.Config.Retrieve("C1", mdb).GetType().Name)
         Return 0
     End Function
 End Module
