@@ -33,6 +33,9 @@ Module Program
 
         Dim config As GConfig = Nothing
         Console.WriteLine("Company C1: default configuration {0}, read back as {1}", GGDta.GetConfig(New GBasic.GBString("C1"), config), FENDEVOPersist.Config.Retrieve("C1", mdb).GetType().Name)
+
+        Dim anna As New GB2CContact With {.CompanyCode = New GBasic.GBString("C1"), .ContactID = New GBasic.GBString("0100001"), .LastName = New GBasic.GBString("Muster")}
+        Console.WriteLine("Contact {0} added: {1}; last number of desk 01: {2}", anna.ContactID.Value, anna.AddNew(mdb, True), GGDta.GetLastContactID(anna.CompanyCode, New GBasic.GBString("01"), mdb))
         Return 0
     End Function
 End Module
