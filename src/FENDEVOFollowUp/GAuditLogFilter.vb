@@ -38,7 +38,7 @@ Public Class GAuditLogFilter
         End If
 
         If Not String.IsNullOrEmpty(filter.State) Then
-            sql = sql & " AND " & GGlobal.GBasicGBGlobal_definst.GB.CreateSQLLimitation(True, "LogType", New GBasic.GBString(filter.State).TranslateLikeCriteria(False), False)
+            sql = sql & " AND " & GGlobal.GBasicGBGlobal_definst.GB.CreateSQLLimitation(True, "State", New GBasic.GBString(filter.State).TranslateLikeCriteria(False), False)
         End If
 
         ' If the comparator is not valid, the date filter is silently dropped rather than raising
