@@ -34,6 +34,11 @@ Module Program
         Dim config As GConfig = Nothing
         Console.WriteLine("Company C1: default configuration {0}, read back as {1}", GGDta.GetConfig(New GBasic.GBString("C1"), config), FENDEVOPersist.Config.Retrieve("C1", mdb).GetType().Name)
 
+        Dim partner As New GPartner With {.CompanyCode = New GBasic.GBString("C1"), .Code = New GBasic.GBString("P1"), .Label = New GBasic.GBString("Web shop")}
+        Dim contract As New GContract With {.CompanyCode = New GBasic.GBString("C1"), .Code = New GBasic.GBString("K1"), .Label = New GBasic.GBString("Season pass")}
+        Dim link As New GPartnerContract(partner, contract, New GBasic.GBString("client1"), New GBasic.GBString("login"), New GBasic.GBString("secret"))
+        Console.WriteLine("Partner, contract, partner contract added: {0} {1} {2}; partner contracts of C1: {3}", partner.AddNew(True), contract.AddNew(True), link.AddNew(True), GGDta.GetPartnerContracts(New GBasic.GBString("C1")).Count)
+
         Dim anna As New GB2CContact With {.CompanyCode = New GBasic.GBString("C1"), .ContactID = New GBasic.GBString("0100001"), .LastName = New GBasic.GBString("Muster")}
         Console.WriteLine("Contact {0} added: {1}; last number of desk 01: {2}", anna.ContactID.Value, anna.AddNew(mdb, True), GGDta.GetLastContactID(anna.CompanyCode, New GBasic.GBString("01"), mdb))
         Return 0
