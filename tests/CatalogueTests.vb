@@ -11,9 +11,6 @@ Public Class CatalogueTests
 
     Public Sub New()
         Library.Install()
-        ' In a new process GGDta's message object is the one the library reads (GGDta's constructor
-        ' binds them); an earlier test's InitFromWebService gave GGDta one of its own.
-        GGDta.MMessage = GGlobal.MMessage
     End Sub
 
     <Fact>

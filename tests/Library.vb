@@ -30,6 +30,9 @@ Public Module Library
             GetType(GGDta).GetField(flag, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).SetValue(Nothing, Nothing)
         Next
         GDataProxy.Reset()
+        ' As in a new process, GGDta reads the library's message object (its constructor binds
+        ' them); an earlier test's InitFromWebService gave GGDta one of its own.
+        Dim rebind As New GGDta()
     End Sub
 
     ''' <summary>Installs, then starts the library with GGDta.Init.</summary>
