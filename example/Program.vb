@@ -3,16 +3,21 @@ Imports FendeVo
 Imports Microsoft.Data.Sqlite
 
 ''' <summary>
-''' A caller of the library: installs it in a new folder (the model database made from the shipped
-''' schema, the message file), starts it, and runs its main jobs on data it makes.
+''' A caller of the library: installs it in a new folder (its database made from the shipped schema,
+''' the message file), starts it, and runs its main jobs on data it makes.
 ''' </summary>
 Module Program
     Function Main() As Integer
         Dim root = Path.Combine(Path.GetTempPath(), "fendevo-example-" & Guid.NewGuid().ToString("N"))
+        Dim g = Path.Combine(root, "g")
         Dim g7 = Path.Combine(root, "g7")
-        Directory.CreateDirectory(Path.Combine(g7, "ModelDB"))
+        Directory.CreateDirectory(Path.Combine(g, "INI"))
+        Directory.CreateDirectory(Path.Combine(g, "DB"))
         Directory.CreateDirectory(Path.Combine(g7, "Message"))
-        Using connection As New SqliteConnection("Data Source=" & Path.Combine(g7, "ModelDB", "FendeVo.mdb"))
+        ' The current cash desk's site profile puts the database on SQL Server "LOCAL", which the
+        ' stand-in keeps in GPATH\DB\LOCAL.FENDEVO.sqlite: made here from the shipped schema.
+        File.WriteAllLines(Path.Combine(g, "INI", "GData.ini"), {"[Site]", "Profile=WEB", "[Profile WEB]", "SQLSERVER_FENDEVO=LOCAL", "SQLSERVER_FENDEVO.Enabled=1"})
+        Using connection As New SqliteConnection("Data Source=" & Path.Combine(g, "DB", "LOCAL.FENDEVO.sqlite"))
             connection.Open()
             Using command = connection.CreateCommand()
                 command.CommandText = File.ReadAllText(Path.Combine(AppContext.BaseDirectory, "ModelDB", "FENDEVO.sql"))
@@ -20,7 +25,7 @@ Module Program
             End Using
         End Using
         File.Copy(Path.Combine(AppContext.BaseDirectory, "Message", "GMGDTA.mdb"), Path.Combine(g7, "Message", "GMGDTA.mdb"))
-        Environment.SetEnvironmentVariable("GPATH", Path.Combine(root, "g"))
+        Environment.SetEnvironmentVariable("GPATH", g)
         Environment.SetEnvironmentVariable("G7PATH", g7)
 
         If Not GGDta.Init() Then
@@ -38,6 +43,9 @@ Module Program
         Dim contract As New GContract With {.CompanyCode = New GBasic.GBString("C1"), .Code = New GBasic.GBString("K1"), .Label = New GBasic.GBString("Season pass")}
         Dim link As New GPartnerContract(partner, contract, New GBasic.GBString("client1"), New GBasic.GBString("login"), New GBasic.GBString("secret"))
         Console.WriteLine("Partner, contract, partner contract added: {0} {1} {2}; partner contracts of C1: {3}", partner.AddNew(True), contract.AddNew(True), link.AddNew(True), GGDta.GetPartnerContracts(New GBasic.GBString("C1")).Count)
+
+        Dim ticket As New GPublishedTicket With {.CompanyCode = link.Partner_CompanyCode, .Partner_CompanyCode = link.Partner_CompanyCode, .Partner_Code = link.Partner_Code, .Contract_CompanyCode = link.Contract_CompanyCode, .Contract_Code = link.Contract_Code, .ProductID = New GBasic.GBString("PR1"), .ConsumerCategoryID = New GBasic.GBString("CC1"), .PriceCategoryID = New GBasic.GBString("PC1")}
+        Console.WriteLine("Ticket catalogue stored: {0}, read: {1}; ticket published: {2}, read back: {3}", New GTicketCatalogue(link, "<catalogue/>").AddNew(True), FENDEVOPersist.CatalogData.Find("C1", "P1", "C1", "K1", mdb).Xml, ticket.AddNew(True), GDataProxy.GetPublishedTicket(link, "PR1", "CC1", "PC1")?.ProductID.Value)
 
         Dim anna As New GB2CContact With {.CompanyCode = New GBasic.GBString("C1"), .ContactID = New GBasic.GBString("0100001"), .LastName = New GBasic.GBString("Muster")}
         Console.WriteLine("Contact {0} added: {1}; last number of desk 01: {2}", anna.ContactID.Value, anna.AddNew(mdb, True), GGDta.GetLastContactID(anna.CompanyCode, New GBasic.GBString("01"), mdb))
