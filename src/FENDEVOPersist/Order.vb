@@ -76,7 +76,7 @@ Namespace FENDEVOPersist
         ''' Otherwise the caller owns the transaction.
         ''' </summary>
         Public Shared Function AddNew(partner As GPartner, catalog As CatalogDefinition, order As Order, mdb As GMDB, GCommit As Boolean) As Boolean
-            Dim returnValue As Boolean
+            Dim returnValue As Boolean = True
 
             If GCommit Then
                 returnValue = mdb.BeginTransaction()
@@ -128,23 +128,26 @@ Namespace FENDEVOPersist
         ''' AddNew, stopping at the first failed update.
         ''' </summary>
         Public Shared Function Update(partner As GPartner, catalog As CatalogDefinition, order As Order, mdb As GMDB, GCommit As Boolean) As Boolean
-            Dim returnValue As Boolean
+            Dim returnValue As Boolean = True
 
             If GCommit Then
                 returnValue = mdb.BeginTransaction()
             End If
 
             Dim dbOrder As GOrder = CreateDbOrder(partner, catalog, order)
+            If returnValue Then returnValue = GGlobal.MOrder.Find(dbOrder.Partner_CompanyCode, dbOrder.Partner_Code, dbOrder.Contract_CompanyCode, dbOrder.Contract_Code, dbOrder.OrderID, mdb, dbOrder)
 
             If returnValue Then
                 For Each orderItem As AbstractOrderItem In order.OrderItems
                     Dim dbOrderItem As GOrderItem = CreateDbOrderItem(partner, orderItem)
+                    dbOrderItem.Order_InternalRef.Value = dbOrder.InternalRef.Value
                     dbOrderItem.MainOrderItemID.Value = "0"
                     returnValue = dbOrderItem.Update(mdb, False)
                     If Not returnValue Then Exit For
 
                     For Each item As AbstractOrderItem In orderItem.OrderItems
                         Dim dbSubOrderItem As GOrderItem = CreateDbOrderItem(partner, item)
+                        dbSubOrderItem.Order_InternalRef.Value = dbOrder.InternalRef.Value
                         dbSubOrderItem.MainOrderItemID.Value = dbOrderItem.OrderItemID.Value
                         returnValue = dbSubOrderItem.Update(mdb, False)
                         If Not returnValue Then Exit For
