@@ -189,7 +189,7 @@ Public Class ConsumptionIdentifier
                 For Each tick As GTicketItem In tickets
                     If tick.Identification.Value = gTicketItem.Identification.Value AndAlso
                             tick.IdentificationType = gTicketItem.IdentificationType AndAlso
-                            MOrderItem.GetOrderItem(partner, gOrderItem.OrderItemID, mdb, orderItems) Then
+                            MOrderItem.GetOrderItem(partner, gOrderItem.MainOrderItemID, mdb, orderItems) Then
                         rc.MainIdentifier = New ConsumptionIdentifier
                         With rc.MainIdentifier
                             .TicketItemId = tick.TicketItemID.Value
