@@ -47,6 +47,15 @@ Module Program
         Dim ticket As New GPublishedTicket With {.CompanyCode = link.Partner_CompanyCode, .Partner_CompanyCode = link.Partner_CompanyCode, .Partner_Code = link.Partner_Code, .Contract_CompanyCode = link.Contract_CompanyCode, .Contract_Code = link.Contract_Code, .ProductID = New GBasic.GBString("PR1"), .ConsumerCategoryID = New GBasic.GBString("CC1"), .PriceCategoryID = New GBasic.GBString("PC1")}
         Console.WriteLine("Ticket catalogue stored: {0}, read: {1}; ticket published: {2}, read back: {3}", New GTicketCatalogue(link, "<catalogue/>").AddNew(True), FENDEVOPersist.CatalogData.Find("C1", "P1", "C1", "K1", mdb).Xml, ticket.AddNew(True), GDataProxy.GetPublishedTicket(link, "PR1", "CC1", "PC1")?.ProductID.Value)
 
+        Dim catalog = FENDEVOPersist.CatalogDefinition.Find("client1", "login", "secret", mdb)
+        Dim order As New FENDEVOPersist.Order With {.Id = "A1", .Date = Now, .ConfirmationNumber = "CN1"}
+        order.OrderItems.Add(New FENDEVOPersist.OrderItem With {.Id = "A1-1", .ProductId = "CAP", .Quantity = 2, .TicketPrice = 10.5D, .CurrencyCode = "CHF"})
+        Console.WriteLine("Order stored: {0}", FENDEVOPersist.Order.AddNew(partner, catalog, order, mdb, True))
+        Dim back = FENDEVOPersist.Order.RetrieveFirstOrderById(catalog, "A1", FENDEVOPersist.PersistenceDepthEnum.FullObjectTree, mdb)
+        Console.WriteLine("Order {0} read back: {1} x {2} at {3}", back.Id, back.OrderItems(0).Quantity, back.OrderItems(0).ProductId, back.OrderItems(0).TicketPrice)
+        Dim found = FENDEVOFollowUp.GOrderFilter.GetAllOrders(New FENDEVOFollowUp.GOrderFilter With {.CompanyCode = "C1", .OrderId = "A*"}, mdb)
+        Console.WriteLine("Orders found for A*: {0}", String.Join(", ", found.Select(Function(v) v.Id.Value & " " & v.OrderAmount.ToString("0.00"))))
+
         Dim anna As New GB2CContact With {.CompanyCode = New GBasic.GBString("C1"), .ContactID = New GBasic.GBString("0100001"), .LastName = New GBasic.GBString("Muster")}
         Console.WriteLine("Contact {0} added: {1}; last number of desk 01: {2}", anna.ContactID.Value, anna.AddNew(mdb, True), GGDta.GetLastContactID(anna.CompanyCode, New GBasic.GBString("01"), mdb))
         Return 0

@@ -115,7 +115,7 @@ CREATE TABLE [Order] (
   InsertDate DATETIME, PaymentTransactionCode NVARCHAR(64), VoucherNumber NVARCHAR(64),
   ConfirmationNumber NVARCHAR(32), DeliveryMode INT);
 CREATE TABLE OrderItem (
-  Order_InternalRef NVARCHAR(64) NOT NULL, OrderItemID NVARCHAR(32) NOT NULL, MainOrderItemID NVARCHAR(32),
+  Order_InternalRef NVARCHAR(64) NOT NULL, OrderItemID NVARCHAR(36) NOT NULL, MainOrderItemID NVARCHAR(36),
   Contact_ContactID NVARCHAR(20), Contact_Companycode NVARCHAR(10), ProductID NVARCHAR(20),
   ConsumerCategoryID NVARCHAR(20), PriceCategoryID NVARCHAR(20), ValidityStartDate DATETIME,
   TicketPrice DECIMAL(18,4), Quantity INT, CurrencyCode NVARCHAR(5), IsDepotTicket BIT, OrderType INT,
@@ -123,7 +123,7 @@ CREATE TABLE OrderItem (
   IntegrationStatus INT, ReservationNumber NVARCHAR(20),
   PRIMARY KEY (Order_InternalRef, OrderItemID));
 CREATE TABLE TicketItem (
-  Order_InternalRef NVARCHAR(64) NOT NULL, OrderItemID NVARCHAR(32) NOT NULL, TicketItemID NVARCHAR(32) NOT NULL,
+  Order_InternalRef NVARCHAR(64) NOT NULL, OrderItemID NVARCHAR(36) NOT NULL, TicketItemID NVARCHAR(36) NOT NULL,
   Contact_ContactID NVARCHAR(20), Contact_Companycode NVARCHAR(10), IsCanceled BIT, TicketNumber INT,
   Identification NVARCHAR(50), IdentificationType INT, ReservationNumber NVARCHAR(20), ACReservationNumber NVARCHAR(64),
   IntegrationStatus INT, ErrorCode INT, ErrorMessage NVARCHAR(64), PermissionSerialNumber NVARCHAR(32),
@@ -133,10 +133,10 @@ CREATE TABLE OrderAttribute (
   Order_InternalRef NVARCHAR(64) NOT NULL, AKey NVARCHAR(128) NOT NULL, Type INT, StringValue NVARCHAR(1024),
   ImageValue IMAGE, PRIMARY KEY (Order_InternalRef, AKey));
 CREATE TABLE OrderItemAttribute (
-  Order_InternalRef NVARCHAR(64) NOT NULL, OrderItemID NVARCHAR(32) NOT NULL, AKey NVARCHAR(128) NOT NULL,
+  Order_InternalRef NVARCHAR(64) NOT NULL, OrderItemID NVARCHAR(36) NOT NULL, AKey NVARCHAR(128) NOT NULL,
   Type INT, StringValue NVARCHAR(1024), ImageValue IMAGE, PRIMARY KEY (Order_InternalRef, OrderItemID, AKey));
 CREATE TABLE TicketItemAttribute (
-  Order_InternalRef NVARCHAR(64) NOT NULL, OrderItemID NVARCHAR(32) NOT NULL, TicketItemID NVARCHAR(32) NOT NULL,
+  Order_InternalRef NVARCHAR(64) NOT NULL, OrderItemID NVARCHAR(36) NOT NULL, TicketItemID NVARCHAR(36) NOT NULL,
   AKey NVARCHAR(128) NOT NULL, Type INT, StringValue NVARCHAR(1024), ImageValue IMAGE,
   PRIMARY KEY (Order_InternalRef, OrderItemID, TicketItemID, AKey));
 
