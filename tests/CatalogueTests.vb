@@ -184,19 +184,10 @@ Public Class CatalogueTests
         Assert.Throws(Of DatabaseException)(Function() PublishedTicket.RetrieveAll(catalog, mdb))
     End Sub
 
-    ''' <summary>Starts the library on an SQL Server DSN (site profile) and gives a caller's own connection.</summary>
+    ''' <summary>Starts the library on an SQL Server DSN and gives a caller's own connection.</summary>
     Private Function StartOnSqlServer() As GBasic.GMDB
-        Library.CreateDatabase(Path.Combine(GPath, "DB", "SRV1.FENDEVO.sqlite"))
-        WriteIni("GData.ini", "[Site]", "Profile=P1", "[Profile P1]", "SQLSERVER_FENDEVO=SRV1", "SQLSERVER_FENDEVO.Enabled=1")
-        Assert.True(GGDta.Init())
-        Assert.Equal(GBasic.GDeclaration.EDBDriverType.ESQLServer, GGDta.BaseType)
+        Library.StartOnSqlServer()
         Return OwnConnection()
-    End Function
-
-    Private Function OwnConnection() As GBasic.GMDB
-        Dim mdb As New GBasic.GMDB
-        Assert.True(GGDta.ConnectDB(mdb))
-        Return mdb
     End Function
 
     ''' <summary>Partner C1/partner, contract C2/contract, credentials named after the contract.</summary>

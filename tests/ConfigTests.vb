@@ -7,12 +7,6 @@ Public Class ConfigTests
         Library.Start()
     End Sub
 
-    Private Shared Function Connect() As GBasic.GMDB
-        Dim mdb As New GBasic.GMDB
-        Assert.True(GGDta.ConnectDB(mdb))
-        Return mdb
-    End Function
-
     ''' <summary>Creates the company's default configuration through the ByRef GetConfig.</summary>
     Private Shared Function CreateDefault(code As String) As GConfig
         Dim config As GConfig = Nothing
@@ -37,7 +31,7 @@ Public Class ConfigTests
 
     <Fact>
     Public Sub GetConfig_AbsentIsNothing_StoredIsReadByType()
-        Dim mdb = Connect()
+        Dim mdb = OwnConnection()
         Assert.Null(GGDta.GetConfig(S("C1"), mdb))
         Assert.Null(FENDEVOPersist.Config.Retrieve("C1", mdb))
         CreateDefault("C1")
@@ -78,7 +72,7 @@ Public Class ConfigTests
         Dim all = GGDta.GetAllConfigs()
         Assert.Equal({"C1", "C2"}, all.Select(Function(c) c.CompanyCode.Value).OrderBy(Function(x) x))
         Assert.IsType(Of G370Config)(all.Single(Function(c) c.CompanyCode.Value = "C2"))
-        Assert.Equal(2, GGDta.GetAllConfigs(Connect()).Count)
+        Assert.Equal(2, GGDta.GetAllConfigs(OwnConnection()).Count)
     End Sub
 
     <Fact>
@@ -89,7 +83,7 @@ Public Class ConfigTests
         Assert.True(GGDta.Init())
         Dim config As GConfig = Nothing
         Assert.True(GGDta.GetConfig(S("C1"), config))
-        Dim stored = GGDta.GetConfig(S("C1"), Connect())
+        Dim stored = GGDta.GetConfig(S("C1"), OwnConnection())
         Assert.Equal({"1", "25"}, stored.SupportedManufacturers.Select(Function(m) m.ManufacturerCode.Value).OrderBy(Function(x) x))
         Assert.Equal("Maker twenty-five", stored.SupportedManufacturers.Single(Function(m) m.ManufacturerCode.Value = "25").ManufacturerLabel.Value)
         Assert.Equal(EListLanguage.DE, stored.SupportedLanguages.Single().LanguageCode)
@@ -104,7 +98,7 @@ Public Class ConfigTests
     Public Sub ConfigUpdate_StoresSettingsAndReplacesLanguagesAndManufacturers()
         WriteIni("GDevice.ini", "[Manufacturers]", "1=One", "2=Two")
         Dim config = CreateDefault("C1")
-        Assert.Equal(2, GGDta.GetConfig(S("C1"), Connect()).SupportedManufacturers.Count)
+        Assert.Equal(2, GGDta.GetConfig(S("C1"), OwnConnection()).SupportedManufacturers.Count)
         config.B2CPaymentTypeCode = S("PT")
         config.B2CPaymentMoreInfoCode = S("MI")
         config.OrderPaymentTypeCode = S("OP")
@@ -119,7 +113,7 @@ Public Class ConfigTests
         config.SupportedManufacturers.Add(New GSupportedManufacturer(S("C1"), S("9"), S("Nine")))
         Assert.True(config.Update(True))
 
-        Dim stored = GGDta.GetConfig(S("C1"), Connect())
+        Dim stored = GGDta.GetConfig(S("C1"), OwnConnection())
         Assert.Equal("PT", stored.B2CPaymentTypeCode.Value)
         Assert.Equal("MI", stored.B2CPaymentMoreInfoCode.Value)
         Assert.Equal("OP", stored.OrderPaymentTypeCode.Value)
@@ -137,7 +131,7 @@ Public Class ConfigTests
         Assert.True(Save370("C1", WebCashDesk("C1", 7, 3, "S1")))
         ' Two desks with one key: the second insert fails and the whole update is undone.
         Assert.False(Save370("C1", WebCashDesk("C1", 7, 5, "S5"), WebCashDesk("C1", 7, 5, "S6")))
-        Dim kept = CType(GGDta.GetConfig(S("C1"), Connect()), G370Config)
+        Dim kept = CType(GGDta.GetConfig(S("C1"), OwnConnection()), G370Config)
         Assert.Equal("S1", kept.WebCashDesks.Cast(Of G370WebCashDesk).Single().TicketSellerId.Value)
 
         Dim hs2 As New GHS2Config("C1") With {.ACType = GDeclaration.EControlType.EDTCTHSH2}
@@ -146,7 +140,7 @@ Public Class ConfigTests
         Dim nbr As Integer
         Assert.True(GGDta.ExecuteQueryWithResult("SELECT CompanyCode FROM [370Config] UNION ALL SELECT CompanyCode FROM [370WebCashDesk]", rs, nbr))
         Assert.Equal(0, nbr)
-        Dim read = Assert.IsType(Of GHS2Config)(GGDta.GetConfig(S("C1"), Connect()))
+        Dim read = Assert.IsType(Of GHS2Config)(GGDta.GetConfig(S("C1"), OwnConnection()))
         Assert.Equal(1, read.IssuerId)
     End Sub
 
@@ -180,7 +174,7 @@ Public Class ConfigTests
         Assert.True(chips.AddNew(New GSupportedChipType(S("C1"), 6, S("Legic")), True))
         Assert.True(chips.AddNew(New GSupportedChipType(S("C2"), 4, S("Mifare")), True))
         Assert.False(chips.AddNew(New GSupportedChipType(S("C1"), 4, S("again")), True))
-        Dim mdb = Connect()
+        Dim mdb = OwnConnection()
         Dim list = chips.GetChipTypes(mdb, S("C1"))
         Assert.Equal({4, 6}, list.Select(Function(c) c.ChipTypeCode).OrderBy(Function(x) x))
         Assert.Equal("Legic", list.Single(Function(c) c.ChipTypeCode = 6).ChipTypeLabel.Value)

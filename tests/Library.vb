@@ -41,6 +41,25 @@ Public Module Library
         Assert.True(GGDta.Init())
     End Sub
 
+    ''' <summary>
+    ''' Installs, then starts the library on an SQL Server DSN: the current cash desk's site profile
+    ''' names server SRV1, whose database is made from the schema first.
+    ''' </summary>
+    Public Sub StartOnSqlServer()
+        Install()
+        CreateDatabase(Path.Combine(GPath, "DB", "SRV1.FENDEVO.sqlite"))
+        WriteIni("GData.ini", "[Site]", "Profile=P1", "[Profile P1]", "SQLSERVER_FENDEVO=SRV1", "SQLSERVER_FENDEVO.Enabled=1")
+        Assert.True(GGDta.Init())
+        Assert.Equal(GBasic.GDeclaration.EDBDriverType.ESQLServer, GGDta.BaseType)
+    End Sub
+
+    ''' <summary>A caller's own connection, on the library's DSN.</summary>
+    Public Function OwnConnection() As GBasic.GMDB
+        Dim mdb As New GBasic.GMDB
+        Assert.True(GGDta.ConnectDB(mdb))
+        Return mdb
+    End Function
+
     Public Sub CreateDatabase(file As String)
         Directory.CreateDirectory(Path.GetDirectoryName(file))
         Using connection As New SqliteConnection("Data Source=" & file)

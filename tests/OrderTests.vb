@@ -11,10 +11,7 @@ Public Class OrderTests
 
     Public Sub New()
         ' The catalogue a caller needs for an order is kept on SQL Server only.
-        Library.Install()
-        Library.CreateDatabase(IO.Path.Combine(GPath, "DB", "SRV.FENDEVO.sqlite"))
-        WriteIni("GData.ini", "[Site]", "Profile=P", "[Profile P]", "SQLSERVER_FENDEVO=SRV", "SQLSERVER_FENDEVO.Enabled=1")
-        Assert.True(GGDta.Init())
+        Library.StartOnSqlServer()
         Assert.True(GGDta.ConnectDB(mdb))
         web = NewPartner("WEB", EPartnerType.EInternet)
         webCatalog = CatalogOf(web)

@@ -17,8 +17,7 @@ Public Class PartnerTests
         found.Label = S("Renamed")
         found.Type = EPartnerType.EInternet
         Assert.True(found.Update(True))
-        Dim own As New GBasic.GMDB
-        Assert.True(GGDta.ConnectDB(own))
+        Dim own = OwnConnection()
         Dim again As New GPartner
         Assert.True(again.Find(S("C1"), S("P1"), own))
         Assert.Equal("Renamed", again.Label.Value)
@@ -41,8 +40,7 @@ Public Class PartnerTests
         AddPartner("C2", "P1")
         Assert.Equal(3, GGDta.GetPartners().Count)
         Assert.Equal({"P1", "P2"}, GGDta.GetPartners(S("C1")).Select(Function(p) p.Code.Value).OrderBy(Function(c) c))
-        Dim own As New GBasic.GMDB
-        Assert.True(GGDta.ConnectDB(own))
+        Dim own = OwnConnection()
         Assert.Equal("C2", GGDta.GetPartners(S("C2"), own).Single().CompanyCode.Value)
         Assert.Empty(GGDta.GetPartners(S("C9")))
     End Sub
@@ -87,8 +85,7 @@ Public Class PartnerTests
         Dim found As New GPartnerB2B
         Assert.True(found.Find(S("C1"), S("P1"), S("S1")))
         Assert.Equal("CU1", found.ContractCustomer_Code.Value)
-        Dim own As New GBasic.GMDB
-        Assert.True(GGDta.ConnectDB(own))
+        Dim own = OwnConnection()
         Assert.True(New GPartnerB2B().Find(S("C1"), S("P1"), S("S2"), own))
         Assert.False(New GPartnerB2B().Find(S("C1"), S("P1"), S("S9")))
         Assert.Equal(2, p.GetB2Bs().Count)
@@ -140,8 +137,7 @@ Public Class PartnerTests
         Assert.True(found.Update(True))
         Dim byCredentials As New GPartnerContract
         Assert.False(byCredentials.Find(S("ID1"), S("login"), S("pw")))
-        Dim own As New GBasic.GMDB
-        Assert.True(GGDta.ConnectDB(own))
+        Dim own = OwnConnection()
         Assert.True(byCredentials.Find(S("ID1"), S("login"), S("new"), own))
         Assert.Equal(pc, byCredentials)
         Assert.Equal(New Date(2024, 5, 6, 7, 8, 9), byCredentials.LastPublishDate.Value)
@@ -190,8 +186,7 @@ Public Class PartnerTests
         Assert.Equal("C1 P1 C1 K1", String.Join(" ", definition.PartnerCompanyCode, definition.PartnerCode, definition.ContractCompanyCode, definition.ContractCode))
         Assert.Equal(EPublishType.EDTA, definition.PublishType)
         Assert.InRange(definition.CatalogInsertDate, before, Date.Now)
-        Dim own As New GBasic.GMDB
-        Assert.True(GGDta.ConnectDB(own))
+        Dim own = OwnConnection()
         Assert.NotNull(FENDEVOPersist.CatalogDefinition.Find("ID1", "login", "pw", own))
         Assert.Null(FENDEVOPersist.CatalogDefinition.Find("ID1", "login", "wrong"))
     End Sub
@@ -199,8 +194,7 @@ Public Class PartnerTests
     <Fact>
     Public Sub Lock_AddLockUnlockFind()
         Dim lock = NewLock("P1", "K1")
-        Dim own As New GBasic.GMDB
-        Assert.True(GGDta.ConnectDB(own))
+        Dim own = OwnConnection()
         Assert.False(lock.IsPublicationRunning(S("C1"), S("P1"), S("C1"), S("K1"), own))
         Assert.True(lock.AddNew(True))
         Assert.True(lock.Lock(True))
@@ -324,14 +318,6 @@ Public Class PartnerTests
     End Property
 
     ''' <summary>Starts the library again on an SQL Server DSN (the catalogue jobs refuse an Access file).</summary>
-    Private Shared Sub StartOnSqlServer()
-        Library.Install()
-        Library.CreateDatabase(Path.Combine(GPath, "DB", "SRV1.FENDEVO.sqlite"))
-        WriteIni("GData.ini", "[Site]", "Profile=P1", "[Profile P1]", "SQLSERVER_FENDEVO=SRV1", "SQLSERVER_FENDEVO.Enabled=1")
-        Assert.True(GGDta.Init())
-        Assert.Equal(GBasic.GDeclaration.EDBDriverType.ESQLServer, GGDta.BaseType)
-    End Sub
-
     Private Shared Function AddPartner(company As String, code As String) As GPartner
         Dim p As New GPartner With {.CompanyCode = S(company), .Code = S(code), .Label = S("Shop " & code),
             .UserCompanyCode = S(company), .UserCode = S("U1"), .CashDeskCompanyCode = S(company), .CashDeskCode = S("D1"), .Type = EPartnerType.ELocal}
