@@ -213,13 +213,15 @@ Public Class GConfig
             Update = FendeVo.GGlobal.MSupportedLanguage.DeleteAllFromCompany(mvarCompanyCode, False)
         End If
 
-        For Each supportedLanguage As GSupportedLanguage In SupportedLanguages
-            Update = FendeVo.GGlobal.MSupportedLanguage.AddNew(supportedLanguage, False)
-            ' Stops at the first failed insert, and the remaining languages are not written.
-            If Not Update Then
-                Exit For
-            End If
-        Next
+        If (Update = True) Then
+            For Each supportedLanguage As GSupportedLanguage In SupportedLanguages
+                Update = FendeVo.GGlobal.MSupportedLanguage.AddNew(supportedLanguage, False)
+                ' Stops at the first failed insert, and the remaining languages are not written.
+                If Not Update Then
+                    Exit For
+                End If
+            Next
+        End If
 
         ' Manufacturers use the same delete-then-insert replacement as languages.
         If (Update = True) Then
@@ -227,12 +229,14 @@ Public Class GConfig
             Update = FendeVo.GGlobal.MSupportedManufacturer.DeleteAllFromCompany(mvarCompanyCode, False)
         End If
 
-        For Each supportedManufacturer As GSupportedManufacturer In SupportedManufacturers
-            Update = FendeVo.GGlobal.MSupportedManufacturer.AddNew(supportedManufacturer, False)
-            If Not Update Then
-                Exit For
-            End If
-        Next
+        If (Update = True) Then
+            For Each supportedManufacturer As GSupportedManufacturer In SupportedManufacturers
+                Update = FendeVo.GGlobal.MSupportedManufacturer.AddNew(supportedManufacturer, False)
+                If Not Update Then
+                    Exit For
+                End If
+            Next
+        End If
 
         ' The settings row is written last, and only when all earlier steps succeeded.
         If (Update = True) Then

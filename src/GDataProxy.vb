@@ -109,7 +109,7 @@ Public NotInheritable Class GDataProxy
         Dim key As String
 
         ' The key covers all seven values. The result is cached even when the lookup fails.
-        key = partner_CompanyCode & "-" & partner_Code & "-" & contract_CompanyCode & "-" & contract_Code & productId & "-" & consumerCategoryId & priceCategoryId
+        key = partner_CompanyCode & "-" & partner_Code & "-" & contract_CompanyCode & "-" & contract_Code & "-" & productId & "-" & consumerCategoryId & "-" & priceCategoryId
 
         If Not _publishedTickets.ContainsKey(key) Then
             Dim newTicket As GPublishedTicket

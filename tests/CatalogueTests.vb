@@ -154,6 +154,10 @@ Public Class CatalogueTests
         Assert.Null(GDataProxy.GetPublishedTicket(pc, "PR3", "CC1", "PC1"))
         GDataProxy.Reset()
         Assert.NotNull(GDataProxy.GetPublishedTicket(pc, "PR3", "CC1", "PC1"))
+        ' Categories (1, 23) and (12, 3): each lookup gives its own ticket.
+        Dim oneAnd23 = Publish(pc, "PR4", "1", "23", {}), twelveAnd3 = Publish(pc, "PR4", "12", "3", {})
+        Assert.Equal(oneAnd23.InternalRef.Value, GDataProxy.GetPublishedTicket(pc, "PR4", "1", "23").InternalRef.Value)
+        Assert.Equal(twelveAnd3.InternalRef.Value, GDataProxy.GetPublishedTicket(pc, "PR4", "12", "3").InternalRef.Value)
     End Sub
 
     <Fact>
@@ -203,11 +207,15 @@ Public Class CatalogueTests
         Return CatalogDefinition.Find(pc.ClientID.Value, pc.Login.Value, pc.Password.Value, mdb)
     End Function
 
-    ''' <summary>Publishes ticket T1 of company C1 for a product (categories CC1, PC1) with "key=value" properties.</summary>
+    ''' <summary>Publishes ticket T1 of company C1 for a product (categories CC1, PC1 unless given) with "key=value" properties.</summary>
     Private Function Publish(pc As GPartnerContract, product As String, ParamArray properties As String()) As GPublishedTicket
+        Return Publish(pc, product, "CC1", "PC1", properties)
+    End Function
+
+    Private Function Publish(pc As GPartnerContract, product As String, consumerCategory As String, priceCategory As String, properties As String()) As GPublishedTicket
         Dim ticket As New GPublishedTicket With {.CompanyCode = S("C1"), .Partner_CompanyCode = pc.Partner_CompanyCode, .Partner_Code = pc.Partner_Code,
-            .Contract_CompanyCode = pc.Contract_CompanyCode, .Contract_Code = pc.Contract_Code, .ProductID = S(product), .ConsumerCategoryID = S("CC1"),
-            .PriceCategoryID = S("PC1"), .ProductCategoryID = S("PCAT"), .ValidityCategoryID = S("VCAT"), .TicketCompanyCode = S("C1"), .TicketCode = S("T1"),
+            .Contract_CompanyCode = pc.Contract_CompanyCode, .Contract_Code = pc.Contract_Code, .ProductID = S(product), .ConsumerCategoryID = S(consumerCategory),
+            .PriceCategoryID = S(priceCategory), .ProductCategoryID = S("PCAT"), .ValidityCategoryID = S("VCAT"), .TicketCompanyCode = S("C1"), .TicketCode = S("T1"),
             .TicketMinUnit = 1, .TicketUsage = 2, .PriceGroupCompanyCode = S("C1"), .PriceGroupCode = S("G1"), .IsControlled = New GBasic.GBBoolean(True)}
         Assert.True(ticket.AddNew(True))
         For Each pair In properties

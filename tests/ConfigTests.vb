@@ -123,6 +123,19 @@ Public Class ConfigTests
         Assert.Equal(2, stored.PublishWarning)
         Assert.Equal({EListLanguage.FR, EListLanguage.IT}, stored.SupportedLanguages.Select(Function(l) l.LanguageCode).OrderBy(Function(x) x))
         Assert.Equal("9", stored.SupportedManufacturers.Single().ManufacturerCode.Value)
+
+        ' A failed language insert (FR twice) changes nothing: not the settings, languages or manufacturers.
+        config.PublishWarning = 5
+        config.SupportedLanguages.Clear()
+        config.SupportedLanguages.Add(New GSupportedLanguage(S("C1"), EListLanguage.FR))
+        config.SupportedLanguages.Add(New GSupportedLanguage(S("C1"), EListLanguage.FR))
+        config.SupportedManufacturers.Clear()
+        config.SupportedManufacturers.Add(New GSupportedManufacturer(S("C1"), S("10"), S("Ten")))
+        Assert.False(config.Update(True))
+        stored = GGDta.GetConfig(S("C1"), OwnConnection())
+        Assert.Equal(2, stored.PublishWarning)
+        Assert.Equal({EListLanguage.FR, EListLanguage.IT}, stored.SupportedLanguages.Select(Function(l) l.LanguageCode).OrderBy(Function(x) x))
+        Assert.Equal("9", stored.SupportedManufacturers.Single().ManufacturerCode.Value)
     End Sub
 
     <Fact>
