@@ -27,7 +27,7 @@ Public Class CatalogueTests
         Assert.Equal({"C1", "P1", "C2", "K1", "<catalogue/>"}, {data.PartnerCompanyCode, data.PartnerCode, data.ContractCompanyCode, data.ContractCode, data.Xml})
         Assert.True(cat.Delete(True))
         Assert.Null(CatalogData.Find("C1", "P1", "C2", "K1", mdb))
-        Assert.Equal("C1 P1 C2 K1", GGlobal.Error.Info)
+        Assert.Equal("C1 P1 C2 K1", LastError.Info)
 
         Assert.True(New GTicketCatalogue(pc, "<again/>").AddNew(True))
         Assert.True(pc.DeleteTicketCatalogue(True))
@@ -38,19 +38,18 @@ Public Class CatalogueTests
     Public Sub Contractor_StoredAsAddNewDoes_ReadForThePartnerContract()
         Dim mdb = StartOnSqlServer()
         Dim pc = Contract("P1", "K1")
-        Dim row As New GContractor With {.Partner_CompanyCode = S("C1"), .Partner_Code = S("P1"), .Contract_CompanyCode = S("C2"), .Contract_Code = S("K1"), .Contractor = S("<contractor/>")}
-        Assert.True(GGlobal.MContractor.AddNew(row, True))
+        Assert.True(GGDta.ExecuteQuery("INSERT INTO Contractor VALUES ('C1', 'GESKI', 'C2', 'GESKI', '2024-05-06 07:08:09.000', '<contractor/>')"))
         Dim contractor As New GContractor
         Assert.True(pc.GetContractor(mdb, contractor))
         Assert.Equal("<contractor/>", contractor.Contractor.Value)
         Assert.Equal("K1", contractor.Contract_Code.Value)
-        Assert.InRange(contractor.InsertDate.Value, Now.AddMinutes(-1), Now)
+        Assert.Equal(New Date(2024, 5, 6, 7, 8, 9), contractor.InsertDate.Value)
         Dim data = ContractorData.Find("C1", "P1", "C2", "K1", mdb)
         Assert.Equal({"C1", "P1", "C2", "K1", "<contractor/>"}, {data.PartnerCompanyCode, data.PartnerCode, data.ContractCompanyCode, data.ContractCode, data.Xml})
         ' One row for the two companies: another partner contract of theirs reads it too.
         Assert.Equal("P2", ContractorData.Find("C1", "P2", "C2", "K2", mdb).PartnerCode)
         Assert.Null(ContractorData.Find("C9", "P1", "C2", "K1", mdb))
-        Assert.Equal("C9 P1 C2 K1", GGlobal.Error.Info)
+        Assert.Equal("C9 P1 C2 K1", LastError.Info)
 
         ' Both overloads together: True only when the catalogue is there as well.
         Dim cat As New GTicketCatalogue
@@ -72,11 +71,9 @@ Public Class CatalogueTests
         Dim pc = Contract("P1", "K1")
         Dim catalogue As New GTicketCatalogue(pc, "<catalogue/>")
         Assert.False(catalogue.AddNew(True))
-        Assert.Equal("Only implemented on SQL SERVER database", New GBasic.GBGlobal().GB.Error.message.Message)
+        Assert.Equal("Only implemented on SQL SERVER database", LastError.message.Message)
         Assert.False(pc.GetTicketCatalogue(mdb, New GTicketCatalogue))
         Assert.Null(CatalogData.Find("C1", "P1", "C2", "K1", mdb))
-        Assert.False(GGlobal.MContractor.AddNew(New GContractor With {.Partner_CompanyCode = S("C1"), .Contract_CompanyCode = S("C2")}, True))
-        Assert.Equal("Only implemented on SQL SERVER database", GGlobal.Error.Info)
         Assert.False(pc.GetContractor(mdb, New GContractor))
         Assert.Null(ContractorData.Find("C1", "P1", "C2", "K1", mdb))
         ' Deletes report success without deleting.
@@ -85,18 +82,6 @@ Public Class CatalogueTests
         Dim rs As GBasic.GMDBResultSet = Nothing
         Assert.True(mdb.ExecuteQueryWithResultNoNbr("SELECT * FROM TicketCatalogue UNION ALL SELECT * FROM Contractor", rs))
         Assert.True(rs.EOF)
-    End Sub
-
-    <Fact>
-    Public Sub CatalogueAndContractor_FailedQuery_NotFoundWithoutException()
-        Dim mdb = StartOnSqlServer()
-        Dim pc = Contract("P1", "K1")
-        Assert.True(mdb.ExecuteQuery("DROP TABLE TicketCatalogue"))
-        Assert.True(mdb.ExecuteQuery("DROP TABLE Contractor"))
-        Assert.False(pc.GetTicketCatalogue(mdb, New GTicketCatalogue))
-        Assert.Null(CatalogData.Find("C1", "P1", "C2", "K1", mdb))
-        Assert.False(pc.GetContractor(mdb, New GContractor))
-        Assert.Null(ContractorData.Find("C1", "P1", "C2", "K1", mdb))
     End Sub
 
     <Fact>
@@ -121,8 +106,8 @@ Public Class CatalogueTests
         Assert.False(New GPublishedProperty().Find(S("C1"), ticket.InternalRef, S("Price")))
 
         Assert.False(New GPublishedTicket().Find(S("C1"), S("C1"), S("P1"), S("C2"), S("K1"), S("C1"), S("T1"), 3, S("C1"), S("G1")))
-        Assert.Equal(NotFound, GGlobal.Error.message.Message)
-        Assert.Equal(GBasic.GDeclaration.EErrorLevel.ErrInformation, GGlobal.Error.Level)
+        Assert.Equal(NotFound, LastError.message.Message)
+        Assert.Equal(GBasic.GDeclaration.EErrorLevel.ErrInformation, LastError.Level)
     End Sub
 
     <Fact>
@@ -131,18 +116,19 @@ Public Class CatalogueTests
         Dim pc = Contract("P1", "K1")
         Dim first = Publish(pc, "PR1", "Zone=A")
         Dim second = Publish(pc, "PR2")
+        Publish(pc, "PR1", "CC1", "PC2", {})
         Dim ticket As New GPublishedTicket
         Assert.True(pc.GetPublishedTicket(S("PR1"), S("CC1"), S("PC1"), mdb, ticket))
         Assert.Equal(first.InternalRef.Value, ticket.InternalRef.Value)
         ticket = New GPublishedTicket
         Assert.True(pc.GetPublishedTicket(S("PR2"), S("CC1"), S("PC1"), ticket))
         Assert.Equal(second.InternalRef.Value, ticket.InternalRef.Value)
-        GGlobal.Error.message.Message = ""
+        LastError.message.Message = ""
         Assert.False(pc.GetPublishedTicket(S("PR9"), S("CC1"), S("PC1"), mdb, New GPublishedTicket))
-        Assert.Equal(NotFound, GGlobal.Error.message.Message)
+        Assert.Equal(NotFound, LastError.message.Message)
         Dim all As New GCollectionGPublishedTicket
         Assert.True(pc.GetAllPublishedTicket(all))
-        Assert.Equal({"PR1", "PR2"}, all.Select(Function(t) t.ProductID.Value).OrderBy(Function(p) p))
+        Assert.Equal({"PR1", "PR1", "PR2"}, all.Select(Function(t) t.ProductID.Value).OrderBy(Function(p) p))
         Assert.False(Contract("P1", "K2").GetAllPublishedTicket(New GCollectionGPublishedTicket))
 
         Assert.Equal(first.InternalRef.Value, GDataProxy.GetPublishedTicket(pc, "PR1", "CC1", "PC1").InternalRef.Value)

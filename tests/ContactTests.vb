@@ -57,7 +57,7 @@ Public Class ContactTests
     Public Sub AddNew_FailedDetailInsert_RollsBackTheContactRow()
         Assert.True(mdb.ExecuteQuery("INSERT INTO B2C_Contact (CompanyCode, ContactID) VALUES ('C1', 'P1')"))
         Assert.False(Person("C1", "P1").AddNew(mdb, True))
-        Assert.Equal("C1 P1", New GBasic.GBGlobal().GB.Error.Info)
+        Assert.Equal("C1 P1", LastError.Info)
         Assert.Null(GContact.GetContact(S("C1"), S("P1")))
     End Sub
 
@@ -66,7 +66,9 @@ Public Class ContactTests
         Dim p = Person("C1", "P1")
         Dim f = Firm("B1")
         Dim g = Group("G1")
-        Assert.True(p.AddNew(mdb, True) And f.AddNew(mdb, True) And g.AddNew(mdb, True))
+        Dim neighbour = Person("C1", "P2")
+        neighbour.Phone.Value = "099"
+        Assert.True(p.AddNew(mdb, True) And f.AddNew(mdb, True) And g.AddNew(mdb, True) And neighbour.AddNew(mdb, True))
 
         p.LastName.Value = "Neu"
         p.Phone.Value = "031"
@@ -80,6 +82,7 @@ Public Class ContactTests
         Assert.Equal(New Byte() {9}, readP.Photo)
         Assert.True(p.Update(True))
         Assert.Equal("CL2", Read(Of GB2CContact)("P1").ClientCode.Value)
+        Assert.Equal("099", Read(Of GB2CContact)("P2").Phone.Value)
 
         f.Name.Value = "Firm AG"
         f.ContractCustomer_Code.Value = "K2"
@@ -198,6 +201,7 @@ Public Class ContactTests
     <Fact>
     Public Sub Counter_AddedFoundUpdated_UnknownKeyFails()
         Assert.True(New GCounter("tickets", 5).AddNew(mdb, True))
+        Assert.True(New GCounter("orders", 5).AddNew(mdb, True))
         Dim counter As New GCounter
         Assert.True(counter.Find(S("tickets"), mdb))
         Assert.Equal(5, counter.CValue)
@@ -206,7 +210,9 @@ Public Class ContactTests
         Dim again As New GCounter
         Assert.True(again.Find(S("tickets"), mdb))
         Assert.Equal(6, again.CValue)
+        Assert.True(again.Find(S("orders"), mdb))
+        Assert.Equal(5, again.CValue)
         Assert.False(again.Find(S("none"), mdb))
-        Assert.Equal("none", New GBasic.GBGlobal().GB.Error.Info)
+        Assert.Equal("none", LastError.Info)
     End Sub
 End Class

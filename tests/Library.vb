@@ -76,6 +76,13 @@ Public Module Library
         File.WriteAllLines(Path.Combine(GPath, "INI", name), lines)
     End Sub
 
+    ''' <summary>The library's error context, GB.Error.</summary>
+    Public ReadOnly Property LastError As GBasic.GError
+        Get
+            Return New GBasic.GBGlobal().GB.Error
+        End Get
+    End Property
+
     Public Function S(value As String) As GBasic.GBString
         Return New GBasic.GBString(value)
     End Function

@@ -142,6 +142,7 @@ Public Class OrderTests
     <Fact>
     Public Sub EntityUpdates_WriteTheirRows()
         Assert.True(Order.AddNew(web, webCatalog, NewOrder("W1"), mdb, True))
+        Assert.True(Order.AddNew(web, webCatalog, NewOrder("W2"), mdb, True))
         Dim header As New GOrder
         Assert.True(WebLink().GetOrder(S("W1"), mdb, header))
         header.VoucherNumber.Value = "V2"
@@ -163,7 +164,10 @@ Public Class OrderTests
         Dim line = CType(stored.OrderItems.Single(Function(i) i.Id = "W1G"), OrderItem)
         Assert.Equal("R9", line.ReservationNumber)
         Assert.Equal(EIntegrationStatus.ESale, line.IntegrationStatus)
-        Assert.True(CType(stored.OrderItems.Single(Function(i) i.Id = "W1T"), TicketOrderItem).TicketItems.Single(Function(t) t.Id = tickets(1).TicketItemID.Value).IsCanceled)
+        Dim storedTickets = CType(stored.OrderItems.Single(Function(i) i.Id = "W1T"), TicketOrderItem).TicketItems
+        Assert.True(storedTickets.Single(Function(t) t.Id = tickets(1).TicketItemID.Value).IsCanceled)
+        Assert.False(storedTickets.Single(Function(t) t.Id = tickets(2).TicketItemID.Value).IsCanceled)
+        Assert.Equal("V1", Order.RetrieveFirstOrderById(webCatalog, "W2", PersistenceDepthEnum.ShallowObject, mdb).VoucherNumber)
     End Sub
 
     <Fact>

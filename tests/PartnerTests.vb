@@ -10,6 +10,7 @@ Public Class PartnerTests
     <Fact>
     Public Sub Partner_AddFindUpdateAnonymousContactDelete()
         AddPartner("C1", "P1")
+        Dim neighbour = AddPartner("C1", "P2")
         Dim found As New GPartner
         Assert.True(found.Find(S("C1"), S("P1")))
         Assert.Equal("Shop P1", found.Label.Value)
@@ -23,11 +24,15 @@ Public Class PartnerTests
         Assert.Equal("Renamed", again.Label.Value)
         Assert.Equal(EPartnerType.EInternet, again.Type)
         Assert.Equal("C1 U1 C1 D1", String.Join(" ", again.UserCompanyCode.Value, again.UserCode.Value, again.CashDeskCompanyCode.Value, again.CashDeskCode.Value))
+        Assert.True(neighbour.Find(S("C1"), S("P2")))
+        Assert.Equal("Shop P2", neighbour.Label.Value)
         again.Anonymous_CompanyCode = S("C1")
         again.Anonymous_ContactID = S("A7")
         Assert.True(again.UpdateAnonymousContact(own, True))
         Assert.True(found.Find(S("C1"), S("P1")))
         Assert.Equal("A7", found.Anonymous_ContactID.Value)
+        Assert.True(neighbour.Find(S("C1"), S("P2")))
+        Assert.Equal("", neighbour.Anonymous_ContactID.Value)
         Assert.True(found.Delete(True))
         Assert.False(New GPartner().Find(S("C1"), S("P1")))
         Assert.Equal("C1 P1", LastError.Info)
@@ -99,6 +104,7 @@ Public Class PartnerTests
     Public Sub Contract_AddFindUpdateListDelete()
         Dim k = AddContract("C1", "K1")
         AddContract("C2", "K2")
+        Dim neighbour = AddContract("C1", "K3")
         Dim found As New GContract
         Assert.True(found.Find(S("C1"), S("K1")))
         Assert.Equal("Contract K1", found.Label.Value)
@@ -108,7 +114,9 @@ Public Class PartnerTests
         Assert.True(k.Find(S("C1"), S("K1")))
         Assert.Equal("Changed", k.Label.Value)
         Assert.Equal("M2", k.CashDeskModelCode.Value)
-        Assert.Equal(2, GGDta.GetContracts().Count)
+        Assert.True(neighbour.Find(S("C1"), S("K3")))
+        Assert.Equal("Contract K3", neighbour.Label.Value)
+        Assert.Equal(3, GGDta.GetContracts().Count)
         Assert.Equal("K2", GGDta.GetContracts(S("C2")).Single().Code.Value)
         Assert.Empty(GGDta.GetContracts(S("C9")))
         Assert.Empty(k.GetPartnerContracts())
@@ -197,6 +205,7 @@ Public Class PartnerTests
         Dim own = OwnConnection()
         Assert.False(lock.IsPublicationRunning(S("C1"), S("P1"), S("C1"), S("K1"), own))
         Assert.True(lock.AddNew(True))
+        Assert.True(NewLock("P1", "K2").AddNew(True))
         Assert.True(lock.Lock(True))
         Dim read As New GpartnerContractLock
         Assert.True(read.IsPublicationRunning(S("C1"), S("P1"), S("C1"), S("K1"), own))
@@ -206,7 +215,8 @@ Public Class PartnerTests
         Assert.True(lock.Update(True))
         Assert.True(read.Find(S("C1"), S("P1"), S("C1"), S("K1")))
         Assert.True(read.PublicationRunning.Value)
-        Assert.False(read.Find(S("C1"), S("P1"), S("C1"), S("K2"), own))
+        Assert.False(read.IsPublicationRunning(S("C1"), S("P1"), S("C1"), S("K2"), own))
+        Assert.False(read.Find(S("C1"), S("P1"), S("C1"), S("K9"), own))
     End Sub
 
     <Fact>
@@ -311,13 +321,6 @@ Public Class PartnerTests
 
     ' --- helpers ---
 
-    Private Shared ReadOnly Property LastError As GBasic.GError
-        Get
-            Return New GBasic.GBGlobal().GB.Error
-        End Get
-    End Property
-
-    ''' <summary>Starts the library again on an SQL Server DSN (the catalogue jobs refuse an Access file).</summary>
     Private Shared Function AddPartner(company As String, code As String) As GPartner
         Dim p As New GPartner With {.CompanyCode = S(company), .Code = S(code), .Label = S("Shop " & code),
             .UserCompanyCode = S(company), .UserCode = S("U1"), .CashDeskCompanyCode = S(company), .CashDeskCode = S("D1"), .Type = EPartnerType.ELocal}

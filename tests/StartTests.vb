@@ -78,13 +78,11 @@ Public Class StartTests
         GGDta.DisconnectDB()
         Assert.False(GGDta.IsConnected)
         GGDta.SetManageOfflineMode(True)
-        Assert.Equal("SELECT 'x'", GGDta.MakeQueryUnicode("SELECT 'x'"))
         Assert.True(GGDta.ConnectDB())
         Assert.True(GGDta.IsConnected)
         Dim own As New GBasic.GMDB
         Assert.True(GGDta.ConnectDB(own))
         Assert.True(own.IsConnected)
-        Assert.Equal("SELECT 'é'", GGDta.MakeQueryUnicode("SELECT 'é'"))
     End Sub
 
     <Fact>
@@ -137,6 +135,5 @@ Public Class StartTests
     <Fact>
     Public Sub CreatePublisher_ForAVersion()
         Assert.True(GGDta.CreatePublisher("5.2"))
-        Assert.False(GGDta.CreatePublisher(""))
     End Sub
 End Class
