@@ -76,7 +76,7 @@ Namespace FENDEVOPersist
         ''' Otherwise the caller owns the transaction.
         ''' </summary>
         Public Shared Function AddNew(partner As GPartner, catalog As CatalogDefinition, order As Order, mdb As GMDB, GCommit As Boolean) As Boolean
-            Dim returnValue As Boolean = True
+            Dim returnValue As Boolean
 
             If GCommit Then
                 returnValue = mdb.BeginTransaction()

@@ -138,7 +138,7 @@ Namespace FENDEVOPersist
                 ticket.ValidFromSpecified = Not dbItem.ValidityStartDate.DateIsNull()
                 ticket.IsDepotTicket = dbItem.IsDepotTicket.Value
 
-                ' Emptied even when depth is not Full, so a shallow load never shows ticket
+                ' Emptied even when depth is not FullObjectTree, so a shallow load never shows ticket
                 ' entries.
                 ticket.TicketItems.Clear()
                 If depth = PersistenceDepthEnum.FullObjectTree Then

@@ -64,7 +64,7 @@ Public Class TicketItem
   End Function
 
   ''' <summary>
-  ''' Attributes are read only for FurtherDepth; at any other depth the item comes back with an
+  ''' Attributes are read only for FullObjectTree; at any other depth the item comes back with an
   ''' empty Attributes list. A failed attribute query is not reported and also leaves the list
   ''' empty.
   ''' </summary>
