@@ -258,9 +258,7 @@ Public Class PartnerTests
         Dim pc21 = AddPartnerContract("P2", "K1", "ID2")
         Dim pc12 = AddPartnerContract("P1", "K2", "ID3")
         For Each pc In {pc11, pc21, pc12}
-            Publish("T" & pc.Partner_Code.Value & pc.Contract_Code.Value, pc.Partner_Code.Value, pc.Contract_Code.Value)
-            Assert.True(New GTicketCatalogue(pc, "<c/>").AddNew(True))
-            Assert.True(NewLock(pc.Partner_Code.Value, pc.Contract_Code.Value).AddNew(True))
+            PublishWithCatalogueAndLock(pc, "T" & pc.Partner_Code.Value & pc.Contract_Code.Value)
         Next
         Exec("INSERT INTO Contractor (Partner_CompanyCode, Partner_Code, Contract_CompanyCode, Contract_Code, Contractor) VALUES ('C1', 'GESKI', 'C1', 'GESKI', '<x/>')")
         Assert.True(pc12.DeleteCascade(True))
@@ -305,9 +303,7 @@ Public Class PartnerTests
         Dim kept = AddPartnerContract("P1", "K1", "ID1")
         Dim gone = AddPartnerContract("P2", "K1", "ID2")
         For Each pc In {kept, gone}
-            Publish("T" & pc.Partner_Code.Value, pc.Partner_Code.Value, "K1")
-            Assert.True(New GTicketCatalogue(pc, "<c/>").AddNew(True))
-            Assert.True(NewLock(pc.Partner_Code.Value, "K1").AddNew(True))
+            PublishWithCatalogueAndLock(pc, "T" & pc.Partner_Code.Value)
         Next
         Assert.True(gone.Delete(True))
         Assert.True(New GPartner().CollectUnlinkedData(True))
@@ -353,6 +349,13 @@ Public Class PartnerTests
     Private Shared Sub Publish(internalRef As String, partner As String, contract As String)
         Exec(String.Format("INSERT INTO PublishedTicket (InternalRef, CompanyCode, Partner_CompanyCode, Partner_Code, Contract_CompanyCode, Contract_Code) VALUES ('{0}', 'C1', 'C1', '{1}', 'C1', '{2}')", internalRef, partner, contract))
         Exec(String.Format("INSERT INTO PublishedProperty (PublishedTicket_CompanyCode, PublishedTicket_InternalRef, PKey, PValue) VALUES ('C1', '{0}', 'k', 'v')", internalRef))
+    End Sub
+
+    ''' <summary>Gives a partner contract a published ticket, a ticket catalogue and a lock row.</summary>
+    Private Shared Sub PublishWithCatalogueAndLock(pc As GPartnerContract, internalRef As String)
+        Publish(internalRef, pc.Partner_Code.Value, pc.Contract_Code.Value)
+        Assert.True(New GTicketCatalogue(pc, "<c/>").AddNew(True))
+        Assert.True(NewLock(pc.Partner_Code.Value, pc.Contract_Code.Value).AddNew(True))
     End Sub
 
     Private Shared Sub Exec(sql As String)

@@ -50,9 +50,8 @@ Public Class StartTests
     Public Sub Init_WithoutMessageFile_FailsFatal()
         File.Delete(Path.Combine(G7Path, "Message", "GMGDTA.mdb"))
         Assert.False(GGDta.Init())
-        Dim err = New GBasic.GBGlobal().GB.Error
-        Assert.Equal(GBasic.GDeclaration.EErrorLevel.FATAL, err.Level)
-        Assert.EndsWith(" FENDEVO", err.message.Message)
+        Assert.Equal(GBasic.GDeclaration.EErrorLevel.FATAL, LastError.Level)
+        Assert.EndsWith(" FENDEVO", LastError.message.Message)
     End Sub
 
     <Fact>
