@@ -183,6 +183,10 @@ Public Class FollowUpTests
         Assert.Equal("A100,B200,C300", Found(New GOrderFilter With {.InsertDate = Date.Today, .InsertDateSpecified = True, .InsertDateComparator = "="}))
         Assert.Equal("", Found(New GOrderFilter With {.InsertDate = Date.Today, .InsertDateSpecified = True, .InsertDateComparator = "<"}))
         Assert.Equal("B200", Found(New GOrderFilter With {.AccountingDate = #2024-03-12#, .AccountingDateSpecified = True, .AccountingDateComparator = "="}))
+        Dim byAccountingDate = Function(comparator As String) Found(New GOrderFilter With {.AccountingDate = #2024-03-11#, .AccountingDateSpecified = True, .AccountingDateComparator = comparator})
+        Assert.Equal("", byAccountingDate("="))
+        Assert.Equal("A100,C300", byAccountingDate("<="))
+        Assert.Equal("A100,B200,C300", byAccountingDate("<>"))
     End Sub
 
     <Fact>

@@ -44,17 +44,17 @@ Module FilterManager
 		' Each filter starts with " AND" so it can be appended to an existing WHERE clause.
 		Dim Filter As String = ""
 		Select Case DateComparator
-			' Equality becomes a range from the requested date up to the following day.
+			' Equality becomes a range from the requested date up to, but not including, the following day.
 			Case "="
 				Filter &= String.Format(" AND {0}>={1}", FieldName, (New GBDate(DateFilter)).DateVBtoSQL(GGDta.BaseType))
-				Filter &= String.Format(" AND {0}<={1}", FieldName, (New GBDate(DateFilter.AddDays(1))).DateVBtoSQL(GGDta.BaseType))
+				Filter &= String.Format(" AND {0}<{1}", FieldName, (New GBDate(DateFilter.AddDays(1))).DateVBtoSQL(GGDta.BaseType))
 			Case "<="
 				' Compared with the following day so that the whole requested day still matches.
-				Filter &= String.Format(" AND {0}<={1}", FieldName, (New GBDate(DateFilter.AddDays(1))).DateVBtoSQL(GGDta.BaseType))
+				Filter &= String.Format(" AND {0}<{1}", FieldName, (New GBDate(DateFilter.AddDays(1))).DateVBtoSQL(GGDta.BaseType))
 			Case "<>"
 				' Parentheses keep the OR inside the surrounding AND chain.
 				Filter &= String.Format(" AND ({0}<{1}", FieldName, (New GBDate(DateFilter)).DateVBtoSQL(GGDta.BaseType))
-				Filter &= String.Format(" OR {0}>{1}", FieldName, (New GBDate(DateFilter.AddDays(1))).DateVBtoSQL(GGDta.BaseType))
+				Filter &= String.Format(" OR {0}>={1}", FieldName, (New GBDate(DateFilter.AddDays(1))).DateVBtoSQL(GGDta.BaseType))
 				Filter &= ")"
 			Case Else
 				' Other comparators, such as ">" or ">=", are written into the SQL text as given.

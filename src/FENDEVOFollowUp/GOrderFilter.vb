@@ -291,6 +291,7 @@ Namespace FENDEVOFollowUp
                     result.MoveNext()
                 End While
             End If
+            If result IsNot Nothing Then result.Close()
 
             Return orderViews
         End Function
