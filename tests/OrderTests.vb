@@ -50,6 +50,7 @@ Public Class OrderTests
     Public Sub Store_FailingStep_RollsBackTheWholeOrder()
         Dim order = NewOrder("F1")
         order.OrderItems(1).OrderItems(0).Id = "F1G"
+        order.OrderItems.Add(New OrderItem With {.Id = "F1X"})
         Assert.False(Order.AddNew(web, webCatalog, order, mdb, True))
         For Each table In {"[Order]", "OrderAttribute", "OrderItem", "OrderItemAttribute", "TicketItem", "TicketItemAttribute"}
             Assert.Equal(0, Rows("SELECT * FROM " & table))
@@ -116,6 +117,18 @@ Public Class OrderTests
         Dim shallow = CType(AbstractOrderItem.Retrieve(web, "I1T", PersistenceDepthEnum.ShallowObject, mdb), TicketOrderItem)
         Assert.Empty(shallow.TicketItems)
         Assert.Empty(shallow.OrderItems)
+        Assert.Equal(2, shallow.CreateCancelationItem(0, "").Quantity)
+        Dim header As New GOrder
+        Assert.True(WebLink().GetOrder(S("I1"), mdb, header))
+        For Each parent In {"0", "I1T"}
+            Dim paper As New GOrderItem With {.OrderItemType = GOrderItem.OrderItemTypeEnum.EPaperTicket}
+            paper.OrderItemID.Value = "I1P" & parent
+            paper.MainOrderItemID.Value = parent
+            Assert.True(header.AddNewOrderItem(paper, mdb, True))
+        Next
+        Assert.Null(AbstractOrderItem.Retrieve(web, "I1P0", PersistenceDepthEnum.FullObjectTree))
+        Dim stored = Order.RetrieveFirstOrderById(webCatalog, "I1", PersistenceDepthEnum.FullObjectTree, mdb)
+        Assert.Equal("I1G I1T I1S", String.Join(" ", stored.OrderItems.Select(Function(i) i.Id).Concat(stored.OrderItems(1).OrderItems.Select(Function(i) i.Id))))
         Assert.Equal("I1S", AbstractOrderItem.RetrieveFromPermission(web, "PI1S2", EOperationType.ESale, PersistenceDepthEnum.FullObjectTree, mdb).Id)
         Assert.Null(AbstractOrderItem.RetrieveFromPermission(web, "PI1S2", EOperationType.ECancel, PersistenceDepthEnum.FullObjectTree, mdb))
         Assert.Null(AbstractOrderItem.Retrieve(NewPartner("SHOP", EPartnerType.ELocal), "I1T", PersistenceDepthEnum.FullObjectTree))
@@ -224,7 +237,10 @@ Public Class OrderTests
         Dim main = ConsumptionIdentifier.Retrieve(web, "N1T2", mdb)
         Assert.Equal("DAY PN1T2 RN1T2 01-N1-7", String.Join(" ", main.ProductId, main.PermissionSerialNumber, main.ReservationId, main.Identification.ToString()))
         Assert.Null(main.MainIdentifier)
+        Assert.True(GGDta.ExecuteQuery("UPDATE TicketItem SET IntegrationStatus=1 WHERE TicketItemID='N1T2'"))
         Dim sub1 = ConsumptionIdentifier.Retrieve(web, "N1S1", mdb)
+        Assert.Equal(EIntegrationStatus.ENone, sub1.IntegrationStatus)
+        Assert.Equal(EIntegrationStatus.ESale, sub1.MainIdentifier.IntegrationStatus)
         Assert.Equal("SKI", sub1.ProductId)
         Assert.Equal("N1T2 DAY PN1T2 AN1T2 ARN1T2", String.Join(" ", sub1.MainIdentifier.TicketItemId, sub1.MainIdentifier.ProductId,
             sub1.MainIdentifier.PermissionSerialNumber, sub1.MainIdentifier.ACPermissionSerialNumber, sub1.MainIdentifier.ACReservationId))

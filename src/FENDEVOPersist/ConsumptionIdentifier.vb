@@ -197,7 +197,7 @@ Public Class ConsumptionIdentifier
                             .ACReservationId = tick.ACReservationNumber.Value
                             .PermissionSerialNumber = tick.PermissionSerialNumber.Value
                             .ACPermissionSerialNumber = tick.ACPermissionSerialNumber.Value
-                            .IntegrationStatus = gTicketItem.IntegrationStatus
+                            .IntegrationStatus = tick.IntegrationStatus
                             .ProductId = orderItems.ProductID.Value
                             .ConsumerCategoryId = orderItems.ConsumerCategoryID.Value
                             .PriceCategoryId = orderItems.PriceCategoryID.Value

@@ -80,12 +80,14 @@ Namespace FENDEVOPersist
 
             If GCommit Then
                 returnValue = mdb.BeginTransaction()
+            Else
+                returnValue = True
             End If
 
             ' Attribute rows copy dbOrder.InternalRef, so the order row is added first and its
             ' attributes only after that add succeeds.
             Dim dbOrder As GOrder = CreateDbOrder(partner, catalog, order)
-            returnValue = dbOrder.AddNew(mdb, False)
+            If returnValue Then returnValue = dbOrder.AddNew(mdb, False)
 
             If returnValue Then
                 For Each item As AbstractAttribute In order.Attributes
@@ -113,6 +115,7 @@ Namespace FENDEVOPersist
                         returnValue = StoreOrderItem(dbSubOrderItem, item, partner, dbOrder, mdb)
                         If Not returnValue Then Exit For
                     Next
+                    If Not returnValue Then Exit For
                 Next
             End If
 
@@ -152,6 +155,7 @@ Namespace FENDEVOPersist
                         returnValue = dbSubOrderItem.Update(mdb, False)
                         If Not returnValue Then Exit For
                     Next
+                    If Not returnValue Then Exit For
                 Next
             End If
 
@@ -191,6 +195,7 @@ Namespace FENDEVOPersist
                         result = dbAttribute.AddNew(mdb, False)
                         If Not result Then Exit For
                     Next
+                    If Not result Then Exit For
                 Next
             End If
 
@@ -492,7 +497,7 @@ Namespace FENDEVOPersist
             If orderItems IsNot Nothing Then
                 For Each item As GOrderItem In orderItems
                     Dim oi As AbstractOrderItem = AbstractOrderItem.GetOrderItemTree(item, PersistenceDepthEnum.FullObjectTree, mdb)
-                    returnValue.OrderItems.Add(oi)
+                    If oi IsNot Nothing Then returnValue.OrderItems.Add(oi)
                 Next
             End If
 

@@ -82,13 +82,14 @@ Namespace FENDEVOPersist
 
             ' Erstellen des Ergebnisobjektes
             Dim result As AbstractOrderItem = Nothing
-            ' Any other item type leaves result as Nothing.
+            ' Any other item type gives Nothing, and the lists that load items skip it.
             Select Case dbItem.OrderItemType
                 Case GOrderItem.OrderItemTypeEnum.EMerchandise
                     result = New OrderItem()
                 Case GOrderItem.OrderItemTypeEnum.EControlledTicket
                     result = New TicketOrderItem()
             End Select
+            If result Is Nothing Then Return Nothing
 
             With result
                 .Id = dbItem.OrderItemID.Value
@@ -164,7 +165,8 @@ Namespace FENDEVOPersist
                     If Not GGlobal.MOrderItem.FindSubOrderItemsOfItem(dbItem, mdb, childs) Then Throw New DatabaseException(GGlobal.Error)
                     If childs IsNot Nothing Then
                         For Each child In childs
-                            result.OrderItems.Add(GetOrderItemTree(child, depth, mdb))
+                            Dim subItem = GetOrderItemTree(child, depth, mdb)
+                            If subItem IsNot Nothing Then result.OrderItems.Add(subItem)
                         Next
                     End If
                 End If
@@ -305,6 +307,7 @@ Namespace FENDEVOPersist
             result.ValidFromSpecified = ValidFromSpecified
             result.IsDepotTicket = IsDepotTicket
             result.TicketItems.AddRange(TicketItems.Select(Function(ticket) ticket.Clone()))
+            DirectCast(result, AbstractOrderItem).Quantity = MyBase.Quantity
 
             Return result
         End Function
