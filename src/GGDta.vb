@@ -287,9 +287,11 @@ Public Class GGDta
     End Sub
 
     ''' <summary>
-    ''' Every call replaces GGlobal.MDB with a new GMDB that uses the DSN set during initialisation.
+    ''' Every call disposes GGlobal.MDB and replaces it with a new GMDB that uses the DSN set during
+    ''' initialisation.
     ''' </summary>
     Public Shared Function ConnectDB() As Boolean
+        DisconnectDB()
         GGlobal.MDB = New GBasic.GMDB
         Return GGlobal.MDB.Init(_DSN)
     End Function
@@ -407,8 +409,11 @@ Public Class GGDta
         Dim nbr As Integer
 
         If mdb.ExecuteQueryWithResult("SELECT VersionNumber FROM Ixnorel", res, nbr) And nbr > 0 Then
-            Return String.Format("Flexible V{0}", CStr(res.rdoColumns("VersionNumber").Value))
+            Dim version As String = String.Format("Flexible V{0}", CStr(res.rdoColumns("VersionNumber").Value))
+            res.Close()
+            Return version
         End If
+        If res IsNot Nothing Then res.Close()
 
         Return "Flexible (unknown version)"
     End Function
@@ -455,6 +460,7 @@ Public Class GGDta
         Dim res As GBasic.GMDBResultSet = Nothing
         Dim nbr As Integer
         If GGlobal.MDB.ExecuteQueryWithResult(req, res, nbr) Then
+            res.Close()
             If nbr = 1 Then
                 Return True
             Else
@@ -476,6 +482,7 @@ Public Class GGDta
         Dim nbr As Integer
         If GGlobal.MDB.ExecuteQueryWithResult(req, res, nbr) AndAlso (nbr = 0) Then
             _trace.Print(GBasicCS.TraceLevel.WARNING, "Cash desk not found in access control system")
+            res.Close()
             Return False
         End If
 
@@ -487,8 +494,10 @@ Public Class GGDta
         ' The calling partner matches itself, so exactly one row means no other partner uses this
         ' cash desk.
         If GGlobal.MDB.ExecuteQueryWithResult(req, res, nbr) AndAlso (nbr = 1) Then
+            res.Close()
             Return True
         Else
+            If res IsNot Nothing Then res.Close()
             _trace.Print(GBasicCS.TraceLevel.WARNING, "Cash desk is already assigned to another partner")
             Return False
         End If

@@ -147,6 +147,11 @@ Public Class GM370WebCashDesk
         Dim req As String
         Dim bRet As Boolean = True
 
+        '   STEP: 0   START TRANSACTION
+        If GCommit Then
+            bRet = GGlobal.MDB.BeginTransaction
+        End If
+
         '   STEP : UPDATE
         If bRet Then
             req = "UPDATE [370WebCashDesk] SET ClientID=" & WebCashDesk.ClientID.VBtoSQL

@@ -96,7 +96,7 @@ Friend Class GMAddress
 
         If GCommit Then R = MDB.BeginTransaction()
 
-        R = MDB.ExecuteQuery(SQLQuery)
+        If R Then R = MDB.ExecuteQuery(SQLQuery)
 
         If GCommit Then MDB.EndTransaction(R)
 
@@ -124,7 +124,7 @@ Friend Class GMAddress
 
         If GCommit Then R = mdb.BeginTransaction()
 
-        R = mdb.ExecuteQuery(SQLQuery)
+        If R Then R = mdb.ExecuteQuery(SQLQuery)
 
         If GCommit Then mdb.EndTransaction(R)
 
@@ -153,6 +153,7 @@ Friend Class GMAddress
         SQLQuery &= " AND InternalRef" & InternalRef.VBtoSQLEgal
 
         R = MDB.ExecuteQueryWithResultNoNbr(SQLQuery, RS)
+        R = R AndAlso Not RS.EOF
 
         If R Then
             ' On success the returned row's columns are copied into the caller's Address.

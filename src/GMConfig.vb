@@ -23,9 +23,10 @@ Friend Class GMConfig
         ' This variant returns no row count, so zero rows is not treated as a failure here.
         If mdb.ExecuteQueryWithResultNoNbr(sSQL, result) Then
             Do While Not result.EOF
-                ' cc is one object refilled on every pass. GetConfig builds a new Config for each
-                ' company type it recognises.
+                ' cc is one object refilled on every pass. Each company gets a new Config, which
+                ' GetConfig replaces for each company type it recognises.
                 cc.SQLToVB(result.rdoColumns("CompanyCode").Value)
+                Config = New GConfig(cc.Value)
                 If GetConfig(cc, mdb, Config) Then
                     arr.Add(Config)
                 End If

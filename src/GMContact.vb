@@ -313,6 +313,7 @@ Friend Class GMContact
             GGlobal.Error.Method = Reflection.MethodInfo.GetCurrentMethod.Name
             GGlobal.Error.Info = companyCode.Value & " " & dtaContactId.Value
             ret = Nothing
+            If Not rs Is Nothing Then rs.Close()
         Else
             ' The ContactID read from the row, not the DTA ID, is the key for the detail
             ' lookup below.
@@ -379,6 +380,7 @@ Friend Class GMContact
             GGlobal.Error.Method = Reflection.MethodInfo.GetCurrentMethod.Name
             GGlobal.Error.Info = CompanyCode.Value & " " & ContactID.Value
             ret = Nothing
+            If Not rs Is Nothing Then rs.Close()
         Else
             Select Case CType(rs.rdoColumns("ContactType").Value, GContact.ContactTypeEnum)
                 Case GContact.ContactTypeEnum.B2BContact
@@ -500,6 +502,7 @@ Friend Class GMContact
             GGlobal.Error.Method = Reflection.MethodInfo.GetCurrentMethod.Name
             GGlobal.Error.Info = CompanyCode.Value & " " & ContactID.Value
             FindB2CContact = False
+            If Not rs Is Nothing Then rs.Close()
         Else
             'Daten setzen
             Contact.CompanyCode.SQLToVB(rs.rdoColumns("CompanyCode").Value)
@@ -545,6 +548,7 @@ Friend Class GMContact
             GGlobal.Error.Method = Reflection.MethodInfo.GetCurrentMethod.Name
             GGlobal.Error.Info = CompanyCode.Value & " " & ContactID.Value
             FindB2BContact = False
+            If Not rs Is Nothing Then rs.Close()
         Else
             'Daten setzen
             Contact.CompanyCode.SQLToVB(rs.rdoColumns("CompanyCode").Value)
@@ -576,6 +580,7 @@ Friend Class GMContact
             GGlobal.Error.Method = Reflection.MethodInfo.GetCurrentMethod.Name
             GGlobal.Error.Info = CompanyCode.Value & " " & ContactID.Value
             FindGroupContact = False
+            If Not rs Is Nothing Then rs.Close()
         Else
             'Daten setzen
             Contact.CompanyCode.SQLToVB(rs.rdoColumns("CompanyCode").Value)
@@ -658,7 +663,7 @@ Friend Class GMContact
         If bOk Then
             ' The shared Contact row is updated before the detail row; a failure there skips
             ' the detail update and the photo.
-            bOk = UpdateContact(Contact, mdb, GCommit)
+            bOk = UpdateContact(Contact, mdb, False)
         End If
         If bOk Then
             bOk = mdb.ExecuteQuery(sql)
@@ -704,7 +709,7 @@ Friend Class GMContact
             bOk = mdb.BeginTransaction
         End If
         If bOk Then
-            bOk = UpdateContact(Contact, mdb, GCommit)
+            bOk = UpdateContact(Contact, mdb, False)
         End If
         If bOk Then
             bOk = mdb.ExecuteQuery(sql)
@@ -733,7 +738,7 @@ Friend Class GMContact
             bOk = mdb.BeginTransaction
         End If
         If bOk Then
-            bOk = UpdateContact(Contact, mdb, GCommit)
+            bOk = UpdateContact(Contact, mdb, False)
         End If
         If bOk Then
             bOk = mdb.ExecuteQuery(sql)

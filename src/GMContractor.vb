@@ -28,7 +28,7 @@ Friend Class GMContractor
         With mdb
             Find = .ExecuteQueryWithResultNoNbr(Sql, result)
             ' An empty result set counts as not found, just like a failed query.
-            Find = Find And Not result.EOF
+            Find = Find AndAlso Not result.EOF
         End With
         If Find Then
             ' The two codes are copied from the arguments rather than read from the row.

@@ -130,7 +130,7 @@ Friend Class GMOrderItem
         Dim objOrderItem As GOrderItem
         Dim Rows As Integer
 
-        Dim OrderItemList As Dictionary(Of String, GOrderItem)
+        Dim OrderItemList As SortedDictionary(Of String, GOrderItem)
         Dim objKey As String
 
         Results = Nothing
@@ -147,7 +147,7 @@ Friend Class GMOrderItem
         ' untouched, unlike FindSubOrderItemsOfItem, which succeeds with an empty list.
         Result = Result And Rows > 0
 
-        OrderItemList = New Dictionary(Of String, GOrderItem)
+        OrderItemList = New SortedDictionary(Of String, GOrderItem)(StringComparer.Ordinal)
 
         If Result Then
 
@@ -623,6 +623,7 @@ Friend Class GMOrderItem
         If Result Then
             ACPermissionSerialNumber = GBString.ConvertFromSQL(Results.rdoColumns("ACPermissionSerialNumber").Value)
         End If
+        If Not (Results Is Nothing) Then Results.Close()
 
         GetACPermissionSerialNumber = Result
 
@@ -649,6 +650,7 @@ Friend Class GMOrderItem
         If Result Then
             PermissionSerialNumber = GBString.ConvertFromSQL(Results.rdoColumns("PermissionSerialNumber").Value)
         End If
+        If Not (Results Is Nothing) Then Results.Close()
 
         GetPermissionSerialNumber = Result
 
@@ -799,10 +801,13 @@ Friend Class GMOrderItem
         Result = mdb.ExecuteQueryWithResult(Query, Results, Rows) And Rows = 1
 
         If Result Then
-            ' Both records are filled from the same row. The caller must pass existing instances,
-            ' which stay unchanged on failure.
+            ' The ticket is filled from this row, where the column names that both tables share
+            ' read the ticket's columns; the order item is then read from its own columns alone.
+            ' The caller must pass existing instances.
             InitTicketItemWithResult(Results, mdb.BaseType, ticketItem)
-            InitOrderItemWithResult(Results, mdb.BaseType, orderItem)
+            Results.Close()
+            Result = mdb.ExecuteQueryWithResultNoNbr("SELECT " & GetOrderItemFieldList() & Query.Substring(Query.IndexOf(" FROM ")), Results)
+            If Result Then InitOrderItemWithResult(Results, mdb.BaseType, orderItem)
         Else
             GGlobal.Error.Class = Me.GetType.Name
             GGlobal.Error.Method = MethodBase.GetCurrentMethod.Name

@@ -479,13 +479,14 @@ Friend Class GMPublishedTicket
 		' PublishedTicket while its rows are removed.
 		If Not result Is Nothing Then result.Close()
 		
-		If GCommit Then
+		If GCommit And Successfull Then
 			Successfull = GGlobal.MDB.BeginTransaction
 		End If
 		
 		' Each Delete joins this method's transaction through False, so it neither begins nor ends
-		' one of its own.
+		' one of its own. The first failure stops the deletes.
 		For Each pt In Col
+			If Not Successfull Then Exit For
 			Successfull = Delete(pt, False)
 		Next 
 		

@@ -29,7 +29,7 @@ Friend Class GMTicketCatalogue
         SQL = SQL & " AND Contract_Code" & Contract_Code.VBtoSQLEgal
         r = mdb.ExecuteQueryWithResultNoNbr(SQL, rs)
         ' A query that returns no row counts as a failure, the same as a failed query.
-        r = r And Not rs.EOF
+        r = r AndAlso Not rs.EOF
         If r Then
             ' Only the first row is read, since the four codes form the key.
             InitWithResult(rs, mdb.BaseType, TicketCatalogue)

@@ -466,8 +466,10 @@ Friend Class GMOrder
                 results.Add(order)
                 rs.MoveNext()
             Loop
+            rs.Close()
             Return results
         End If
+        If Not rs Is Nothing Then rs.Close()
         Return Nothing
     End Function
 

@@ -64,15 +64,18 @@ Public Class ConfigTests
     <Fact>
     Public Sub GetAllConfigs_ListsCompanies_LeavesOutFailedRead()
         Assert.Empty(GGDta.GetAllConfigs())
+        ' An access control type that the code does not know: read as a plain configuration.
+        Assert.True(GGDta.ExecuteQuery("INSERT INTO Config (CompanyCode, ACType, PublishWarning) VALUES ('C0', 3, 0)"))
         CreateDefault("C1")
         CreateDefault("C2")
         Assert.True(Save370("C2"))
         ' A row whose company code reads back as empty (NULL) cannot be found again: left out.
         Assert.True(GGDta.ExecuteQuery("INSERT INTO Config (CompanyCode, ACType, PublishWarning) VALUES ('', 0, 0)"))
         Dim all = GGDta.GetAllConfigs()
-        Assert.Equal({"C1", "C2"}, all.Select(Function(c) c.CompanyCode.Value).OrderBy(Function(x) x))
+        Assert.Equal({"C0", "C1", "C2"}, all.Select(Function(c) c.CompanyCode.Value).OrderBy(Function(x) x))
         Assert.IsType(Of G370Config)(all.Single(Function(c) c.CompanyCode.Value = "C2"))
-        Assert.Equal(2, GGDta.GetAllConfigs(OwnConnection()).Count)
+        Assert.IsType(Of GConfig)(all.Single(Function(c) c.CompanyCode.Value = "C0"))
+        Assert.Equal(3, GGDta.GetAllConfigs(OwnConnection()).Count)
     End Sub
 
     <Fact>

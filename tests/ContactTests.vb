@@ -168,6 +168,7 @@ Public Class ContactTests
         Assert.Equal(2, found.Position)
 
         Assert.True(found.Delete(True))
+        Assert.False(found.Find(S("C1"), S("P1"), second.InternalRef))
         all = New GCollectionGAddress
         Assert.True(p.GetAllAddresses(all))
         Assert.Equal({"Genf", "Chur"}, all.Select(Function(a) a.City.Value))
