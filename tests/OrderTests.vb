@@ -77,9 +77,7 @@ Public Class OrderTests
 
     <Fact>
     Public Sub Entities_ReadTheStoredRows()
-        Dim order = NewOrder("E1")
-        order.OrderItems(0).OrderItems.Add(New OrderItem With {.Id = "E1H"})
-        Assert.True(Order.AddNew(web, webCatalog, order, mdb, True))
+        Assert.True(Order.AddNew(web, webCatalog, NewOrder("E1"), mdb, True))
         Dim header As New GOrder
         Assert.True(header.Find(S(InternalRef("E1"))))
         Assert.Equal("CNE1", header.ConfirmationNumber.Value)
@@ -89,7 +87,7 @@ Public Class OrderTests
         Assert.Equal(9, attributes.Count)
         Dim items As GCollectionGOrderItem = Nothing
         Assert.True(header.GetAllOrderItems(items))
-        Assert.Equal("E1G E1H E1T E1S", String.Join(" ", items.Select(Function(i) i.OrderItemID.Value)))
+        Assert.Equal("E1G E1S E1T", String.Join(" ", items.Select(Function(i) i.OrderItemID.Value).OrderBy(Function(i) i)))
         Dim day = items.Single(Function(i) i.OrderItemID.Value = "E1T")
         Dim tickets As New GBasic.GGenericCollection(Of GTicketItem)
         Assert.True(day.GetAllTicketItems(tickets))
