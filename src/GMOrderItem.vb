@@ -802,11 +802,14 @@ Friend Class GMOrderItem
 
         If Result Then
             ' The ticket is filled from this row, where the column names that both tables share
-            ' read the ticket's columns; the order item is then read from its own columns alone.
+            ' read the ticket's columns; the order item is then read by its key from its own columns alone.
             ' The caller must pass existing instances.
             InitTicketItemWithResult(Results, mdb.BaseType, ticketItem)
             Results.Close()
-            Result = mdb.ExecuteQueryWithResultNoNbr("SELECT " & GetOrderItemFieldList() & Query.Substring(Query.IndexOf(" FROM ")), Results)
+            Query = "SELECT " & GetOrderItemFieldList() & " FROM OrderItem as OI"
+            Query = Query & " WHERE OI.Order_InternalRef" & ticketItem.Order_InternalRef.VBtoSQLEgal
+            Query = Query & " AND OI.OrderItemID" & ticketItem.OrderItemID.VBtoSQLEgal
+            Result = mdb.ExecuteQueryWithResultNoNbr(Query, Results)
             If Result Then InitOrderItemWithResult(Results, mdb.BaseType, orderItem)
         Else
             GGlobal.Error.Class = Me.GetType.Name

@@ -76,12 +76,10 @@ Namespace FENDEVOPersist
         ''' Otherwise the caller owns the transaction.
         ''' </summary>
         Public Shared Function AddNew(partner As GPartner, catalog As CatalogDefinition, order As Order, mdb As GMDB, GCommit As Boolean) As Boolean
-            Dim returnValue As Boolean
+            Dim returnValue As Boolean = True
 
             If GCommit Then
                 returnValue = mdb.BeginTransaction()
-            Else
-                returnValue = True
             End If
 
             ' Attribute rows copy dbOrder.InternalRef, so the order row is added first and its
