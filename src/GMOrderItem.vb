@@ -802,8 +802,8 @@ Friend Class GMOrderItem
 
         If Result Then
             ' The ticket is filled from this row, where the column names that both tables share
-            ' read the ticket's columns; the order item is then read by its key from its own columns alone.
-            ' The caller must pass existing instances.
+            ' read the ticket's columns; the order item is then read by its key from its own
+            ' columns alone. The caller must pass existing instances.
             InitTicketItemWithResult(Results, mdb.BaseType, ticketItem)
             Results.Close()
             Query = "SELECT " & GetOrderItemFieldList() & " FROM OrderItem as OI"
