@@ -786,8 +786,7 @@ Friend Class GMOrderItem
 
         Results = Nothing
 
-        ' Both field lists are selected together so that one row fills the ticket and its order
-        ' item.
+        ' Both field lists are selected so that the ticket is matched with its order item and order.
         Query = "SELECT " & GetTicketItemFieldList() & "," & GetOrderItemFieldList()
         Query = Query & " FROM TicketItem as TI, [Order] as O, OrderItem as OI"
         Query = Query & " WHERE TI.TicketItemId" & TicketItemId.VBtoSQLEgal
@@ -831,18 +830,12 @@ Friend Class GMOrderItem
     ''' </summary>
     Private Sub TruncateFields(obj As GTicketItem)
         With obj
-            Dim stringValue = .ErrorMessage
-            GGlobal.TruncateString(stringValue.Value, 64)
-            stringValue = .Identification
-            GGlobal.TruncateString(stringValue.Value, 50)
-            stringValue = .ReservationNumber
-            GGlobal.TruncateString(stringValue.Value, 20)
-            stringValue = .ACReservationNumber
-            GGlobal.TruncateString(stringValue.Value, 64)
-            stringValue = .PermissionSerialNumber
-            GGlobal.TruncateString(stringValue.Value, 32)
-            stringValue = .ACPermissionSerialNumber
-            GGlobal.TruncateString(stringValue.Value, 32)
+            GGlobal.TruncateString(.ErrorMessage.Value, 64)
+            GGlobal.TruncateString(.Identification.Value, 50)
+            GGlobal.TruncateString(.ReservationNumber.Value, 20)
+            GGlobal.TruncateString(.ACReservationNumber.Value, 64)
+            GGlobal.TruncateString(.PermissionSerialNumber.Value, 32)
+            GGlobal.TruncateString(.ACPermissionSerialNumber.Value, 32)
         End With
     End Sub
 
@@ -852,14 +845,10 @@ Friend Class GMOrderItem
     ''' </summary>
     Private Sub TruncateFields(obj As GOrderItem)
         With obj
-            Dim stringValue = .ErrorMessage
-            GGlobal.TruncateString(stringValue.Value, 64)
-            stringValue = .ReservationNumber
-            GGlobal.TruncateString(stringValue.Value, 20)
-            stringValue = .CurrencyCode
-            GGlobal.TruncateString(stringValue.Value, 5)
-            Dim dateValue = .ValidityStartDate
-            GGlobal.TruncateDate(dateValue.Value)
+            GGlobal.TruncateString(.ErrorMessage.Value, 64)
+            GGlobal.TruncateString(.ReservationNumber.Value, 20)
+            GGlobal.TruncateString(.CurrencyCode.Value, 5)
+            GGlobal.TruncateDate(.ValidityStartDate.Value)
         End With
     End Sub
 

@@ -135,7 +135,7 @@ Namespace FENDEVOFollowUp
                 Dim orderViaContact As Dictionary(Of String, String)
                 Dim orderItemViaContact As Dictionary(Of String, String)
                 Dim ticketItemViaContact As Dictionary(Of String, String)
-                Dim tmp As Dictionary(Of String, String)
+                Dim ordersViaContact As Dictionary(Of String, String)
 
                 contactfilter = GetAllContactsWithContactFilter(filter, mdb)
                 orderViaContact = GetAllOrdersLinkedToContact(filter, contactfilter, mdb)
@@ -144,8 +144,8 @@ Namespace FENDEVOFollowUp
 
                 ' A client matches when linked through the order, any order item or any ticket
                 ' item. The three paths are united before narrowing the orders.
-                tmp = FilterManager.GetUnion(FilterManager.GetUnion(orderViaContact, orderItemViaContact), ticketItemViaContact)
-                orders = FilterManager.GetIntersect(orders, tmp)
+                ordersViaContact = FilterManager.GetUnion(FilterManager.GetUnion(orderViaContact, orderItemViaContact), ticketItemViaContact)
+                orders = FilterManager.GetIntersect(orders, ordersViaContact)
             End If
 
 
@@ -153,7 +153,7 @@ Namespace FENDEVOFollowUp
                 Dim orderItemViaAttribute As Dictionary(Of String, String)
                 Dim ticketItemViaAttribute As Dictionary(Of String, String)
                 Dim orderViaAttribute As Dictionary(Of String, String)
-                Dim tmp3 As Dictionary(Of String, String)
+                Dim ordersViaAttributeContact As Dictionary(Of String, String)
                 Dim AttributeFilterList As Dictionary(Of String, String)
 
                 orderItemViaAttribute = GetAllOrdersWithOrderItemLinkedToAttribute(filter, mdb)
@@ -164,12 +164,12 @@ Namespace FENDEVOFollowUp
                 Dim orderViaContact As Dictionary(Of String, String) = GetAllOrdersLinkedToContact(filter, contactfilter, mdb)
                 Dim orderItemViaContact As Dictionary(Of String, String) = GetAllOrdersWithOrderItemLinkedToContact(filter, contactfilter, mdb)
                 Dim ticketItemViaContact As Dictionary(Of String, String) = GetAllOrdersWithTicketItemLinkedToContact(filter, contactfilter, mdb)
-                tmp3 = FilterManager.GetUnion(FilterManager.GetUnion(orderViaContact, orderItemViaContact), ticketItemViaContact)
+                ordersViaAttributeContact = FilterManager.GetUnion(FilterManager.GetUnion(orderViaContact, orderItemViaContact), ticketItemViaContact)
 
                 ' The attribute criterion accepts orders with a matching attribute on the order,
                 ' an order item or a ticket item. It also accepts orders linked to a contact that
                 ' carries a matching attribute.
-                AttributeFilterList = FilterManager.GetUnion(FilterManager.GetUnion(FilterManager.GetUnion(orderItemViaAttribute, ticketItemViaAttribute), orderViaAttribute), tmp3)
+                AttributeFilterList = FilterManager.GetUnion(FilterManager.GetUnion(FilterManager.GetUnion(orderItemViaAttribute, ticketItemViaAttribute), orderViaAttribute), ordersViaAttributeContact)
 
                 orders = FilterManager.GetIntersect(orders, AttributeFilterList)
             End If
@@ -206,17 +206,17 @@ Namespace FENDEVOFollowUp
             ' as 200, the last call gets an empty batch.
             If (orders.Count > 100) Then
                 Dim liste = New List(Of GOrderView)
-                Dim intermidiate_orders = New Dictionary(Of String, String)
+                Dim batchOrders = New Dictionary(Of String, String)
                 Dim ix As Integer = 1
                 For Each key As String In orders.Keys
-                    intermidiate_orders.Add(key, key)
+                    batchOrders.Add(key, key)
                     If (ix Mod 100 = 0) Then
-                        liste.AddRange(_GetOrderView(intermidiate_orders, mdb))
-                        intermidiate_orders = New Dictionary(Of String, String)
+                        liste.AddRange(_GetOrderView(batchOrders, mdb))
+                        batchOrders = New Dictionary(Of String, String)
                     End If
                     ix += 1
                 Next
-                liste.AddRange(_GetOrderView(intermidiate_orders, mdb))
+                liste.AddRange(_GetOrderView(batchOrders, mdb))
                 Return liste
             Else
                 Return _GetOrderView(orders, mdb)
@@ -511,7 +511,8 @@ Namespace FENDEVOFollowUp
         End Function
 
         ''' <summary>
-        ''' Returns orders with at least one order item of type 1 carrying an error code.
+        ''' Returns orders with at least one merchandise order item (EMerchandise) carrying an error
+        ''' code.
         ''' </summary>
         Private Shared Function GetAllOrdersWithOrderItemErr(filter As GOrderFilter, mdb As GBasic.GMDB) As Dictionary(Of String, String)
             Dim orders As Dictionary(Of String, String) = New Dictionary(Of String, String)
@@ -524,7 +525,7 @@ Namespace FENDEVOFollowUp
             sqlQuery &= " FROM [OrderItem] as OI"
             'Modification du critère (par sécurité + performance, la même chose est faite à partir de BO)
             sqlQuery &= " WHERE OI.Contact_CompanyCode" & New GBasic.GBString(filter.CompanyCode).VBtoSQLEgal
-            sqlQuery &= " AND OI.OrderItemType=" & 1
+            sqlQuery &= " AND OI.OrderItemType=" & GOrderItem.OrderItemTypeEnum.EMerchandise
             sqlQuery &= " AND OI.ErrorCode" & New GBString("0").VBtoSQLDiff
 
             If mdb.ExecuteQueryWithResultNoNbr(sqlQuery, result) Then
@@ -542,7 +543,7 @@ Namespace FENDEVOFollowUp
             Dim result As GBasic.GMDBResultSet = Nothing
             Dim orders As Dictionary(Of String, String) = New Dictionary(Of String, String)
             Dim sqlQuery As String
-            Dim tmp As String
+            Dim contactId As String
 
             ' With no contact to match, the query is skipped and an empty set is returned. In
             ' GetAllOrders this empties the order list for that domain.
@@ -568,8 +569,8 @@ Namespace FENDEVOFollowUp
                 While Not result.EOF
                     ' The id is trimmed before lookup. A value stored with trailing spaces must
                     ' still match the contact key.
-                    tmp = result.rdoColumns("Contact_ContactId").Value.ToString.Trim
-                    If contactFilter.ContainsKey(tmp) Then
+                    contactId = result.rdoColumns("Contact_ContactId").Value.ToString.Trim
+                    If contactFilter.ContainsKey(contactId) Then
                         FilterManager.AddKey(result, orders)
                     End If
                     result.MoveNext()
@@ -584,7 +585,7 @@ Namespace FENDEVOFollowUp
             Dim result As GBasic.GMDBResultSet = Nothing
             Dim orders As Dictionary(Of String, String) = New Dictionary(Of String, String)
             Dim sqlQuery As String
-            Dim tmp As String
+            Dim contactId As String
 
             If contactFilter.Count = 0 Then
                 Return orders
@@ -604,8 +605,8 @@ Namespace FENDEVOFollowUp
 
             If mdb.ExecuteQueryWithResultNoNbr(sqlQuery, result) Then
                 While Not result.EOF
-                    tmp = result.rdoColumns("Contact_ContactId").Value.ToString.Trim
-                    If contactFilter.ContainsKey(tmp) Then
+                    contactId = result.rdoColumns("Contact_ContactId").Value.ToString.Trim
+                    If contactFilter.ContainsKey(contactId) Then
                         FilterManager.AddKey(result, orders)
                     End If
                     result.MoveNext()
@@ -620,7 +621,7 @@ Namespace FENDEVOFollowUp
             Dim result As GBasic.GMDBResultSet = Nothing
             Dim orders As Dictionary(Of String, String) = New Dictionary(Of String, String)
             Dim sqlQuery As String
-            Dim tmp As String
+            Dim contactId As String
 
             If contactFilter.Count = 0 Then
                 Return orders
@@ -640,8 +641,8 @@ Namespace FENDEVOFollowUp
 
             If mdb.ExecuteQueryWithResultNoNbr(sqlQuery, result) Then
                 While Not result.EOF
-                    tmp = result.rdoColumns("Contact_ContactId").Value.ToString.Trim
-                    If contactFilter.ContainsKey(tmp) Then
+                    contactId = result.rdoColumns("Contact_ContactId").Value.ToString.Trim
+                    If contactFilter.ContainsKey(contactId) Then
                         FilterManager.AddKey(result, orders)
                     End If
                     result.MoveNext()
@@ -776,10 +777,10 @@ Namespace FENDEVOFollowUp
         Private Shared Function GetOrderItemFilter(filter As GOrderFilter) As String
             Dim tmp As String = ""
 
-            ' A validity date applies only to order items of type 3. With an invalid comparator
-            ' the whole date criterion is dropped.
+            ' A validity date applies only to order items of type EControlledTicket. With an invalid
+            ' comparator the whole date criterion is dropped.
             If (filter.ValidFromSpecified AndAlso FilterManager.IsComparatorValid(filter.ValidFromComparator)) Then
-                tmp &= " AND OI.OrderItemType=" & 3
+                tmp &= " AND OI.OrderItemType=" & GOrderItem.OrderItemTypeEnum.EControlledTicket
                 ' The comparator is concatenated into the SQL as text. It is only reached after
                 ' IsComparatorValid accepted it.
                 tmp &= " AND OI.ValidityStartDate" & filter.ValidFromComparator & New GBDate(filter.ValidFrom).DateVBtoSQL(GGDta.BaseType)
@@ -921,10 +922,10 @@ Namespace FENDEVOFollowUp
                 ' The null date is built with SetDateNull and converted the same way as other
                 ' dates. Done means AccountingDate differs from it, and not done means it equals
                 ' it.
-                Dim dateD As New GBDate()
-                dateD.SetDateNull()
+                Dim nullDate As New GBDate()
+                nullDate.SetDateNull()
 
-                tmp &= " AND O.AccountingDate" & IIf(filter.IntegrationStatusDone, "<>", "=").ToString & dateD.DateVBtoSQL(GGDta.BaseType)
+                tmp &= " AND O.AccountingDate" & IIf(filter.IntegrationStatusDone, "<>", "=").ToString & nullDate.DateVBtoSQL(GGDta.BaseType)
             End If
             '### Fin Mantis 44389
 
