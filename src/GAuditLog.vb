@@ -1,8 +1,8 @@
 Imports GBasic
 
 ''' <summary>
-''' One audit entry for a contractor: the four contract codes, the log type, the service and a
-''' serialized snapshot of the contractor state. Saved through GGlobal.MAuditLog.
+''' One audit entry for a contractor: the partner and contract codes, the log type, the service and
+''' a serialized snapshot of the contractor state. Saved through GGlobal.MAuditLog.
 ''' </summary>
 Public Class GAuditLog
     ''' <summary>

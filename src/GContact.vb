@@ -342,8 +342,8 @@ Public Class GB2CContact : Inherits GContact
         mvarContactType = ContactTypeEnum.B2CContact
     End Sub
     ''' <summary>
-    ''' Takes no connection, unlike Update and AddNew. All three contact kinds delete through the
-    ''' same manager call.
+    ''' Takes no connection, unlike AddNew and Update(mdb, GCommit). All three contact kinds delete
+    ''' through the same manager call.
     ''' </summary>
     Public Overrides Function Delete(ByVal GCommit As Boolean) As Boolean
         Delete = GGlobal.MContact.DeleteContact(CompanyCode, ContactID, GCommit)

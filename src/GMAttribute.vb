@@ -295,14 +295,14 @@ Friend Class GMAttribute
          ' Limits AKey to 128 characters and StringValue to 1024 before the SQL is built.
          TruncateFields(OrderAttribute)
          
-         'Table - Attribute -------------------------------
+         'Table - OrderAttribute --------------------------
          With OrderAttribute
             SQLString = "INSERT INTO OrderAttribute "
             SQLString = SQLString & "(Order_InternalRef,AKey,Type"
             SQLString = SQLString & ",StringValue)"
             SQLString = SQLString & "VALUES (" & .Order_InternalRef.VBtoSQL
             SQLString = SQLString & "," & .AKey.VBtoSQL
-            SQLString = SQLString & "," & CStr(.Type)
+            SQLString = SQLString & "," & .Type
             SQLString = SQLString & "," & .StringValue.VBtoSQL
             SQLString = SQLString & ")"
             AddNewOrderAttribute = mdb.ExecuteQuery(SQLString)
@@ -349,7 +349,7 @@ Friend Class GMAttribute
       If AddNewOrderItemAttribute Then
          TruncateFields(OrderItemAttribute)
          
-         'Table - Attribute -------------------------------
+         'Table - OrderItemAttribute ----------------------
          With OrderItemAttribute
             SQLString = "INSERT INTO OrderItemAttribute "
             SQLString = SQLString & "(Order_InternalRef,OrderItemID,AKey,Type"
@@ -357,7 +357,7 @@ Friend Class GMAttribute
             SQLString = SQLString & "VALUES (" & .Order_InternalRef.VBtoSQL
             SQLString = SQLString & "," & .OrderItemID.VBtoSQL
             SQLString = SQLString & "," & .AKey.VBtoSQL
-            SQLString = SQLString & "," & CStr(.Type)
+            SQLString = SQLString & "," & .Type
             SQLString = SQLString & "," & .StringValue.VBtoSQL
             SQLString = SQLString & ")"
             AddNewOrderItemAttribute = mdb.ExecuteQuery(SQLString)
@@ -400,7 +400,7 @@ Friend Class GMAttribute
       If AddNewTicketItemAttribute Then
          TruncateFields(TicketItemAttribute)
          
-         'Table - Attribute -------------------------------
+         'Table - TicketItemAttribute --------------------
          With TicketItemAttribute
             SQLString = "INSERT INTO TicketItemAttribute "
             SQLString = SQLString & "(Order_InternalRef,OrderItemID,TicketItemID,AKey,Type"
@@ -409,7 +409,7 @@ Friend Class GMAttribute
             SQLString = SQLString & "," & .OrderItemID.VBtoSQL
             SQLString = SQLString & "," & .TicketItemID.VBtoSQL
             SQLString = SQLString & "," & .AKey.VBtoSQL
-            SQLString = SQLString & "," & CStr(.Type)
+            SQLString = SQLString & "," & .Type
             SQLString = SQLString & "," & .StringValue.VBtoSQL
             SQLString = SQLString & ")"
             AddNewTicketItemAttribute = mdb.ExecuteQuery(SQLString)

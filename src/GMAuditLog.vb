@@ -30,8 +30,8 @@ Public Class GMAuditLog
          SQLString = SQLString & "," & AuditLog.Contract_Code.VBtoSQL
          ' LogType and Service are concatenated without VBtoSQL, so they go in as bare numeric
          ' literals.
-         SQLString = SQLString & "," & CStr(AuditLog.LogType)
-         SQLString = SQLString & "," & CStr(AuditLog.Service)
+         SQLString = SQLString & "," & AuditLog.LogType
+         SQLString = SQLString & "," & AuditLog.Service
          SQLString = SQLString & "," & AuditLog.State.VBtoSQL
          SQLString = SQLString & "," & AuditLog.InsertDate.LongDateTimeVBtoSQL(mdb.BaseType)
          SQLString = SQLString & ")"

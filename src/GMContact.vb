@@ -101,7 +101,7 @@ Friend Class GMContact
             sql = sql & "," & .AdditionalLastName.VBtoSQL
             ' Gender is stored as its enum number; FillB2CContact and FindB2CContact cast it
             ' back to EGender.
-            sql = sql & "," & CInt(.Gender)
+            sql = sql & "," & .Gender
             sql = sql & "," & .BirthDate.DateVBtoSQL(mdb.BaseType)
             sql = sql & "," & .Nationality.VBtoSQL
             sql = sql & "," & .AcceptsMailing.VBtoSQL(mdb.BaseType)
@@ -646,7 +646,7 @@ Friend Class GMContact
             sql = sql & ", LastName=" & .LastName.VBtoSQL
             sql = sql & ", AdditionalFirstName=" & .AdditionalFirstName.VBtoSQL
             sql = sql & ", AdditionalLastName=" & .AdditionalLastName.VBtoSQL
-            sql = sql & ", Gender=" & CInt(.Gender)
+            sql = sql & ", Gender=" & .Gender
             sql = sql & ", BirthDate=" & .BirthDate.DateVBtoSQL(mdb.BaseType)
             sql = sql & ", Nationality=" & .Nationality.VBtoSQL
             sql = sql & ", AcceptsMailing=" & .AcceptsMailing.VBtoSQL(mdb.BaseType)
