@@ -195,8 +195,8 @@ Friend Class GMOrder
 
     Public Function AddNew(ByRef Order As FendeVo.GOrder, ByVal mdb As GBasic.GMDB, ByVal GCommit As Boolean) As Boolean
         Dim SQL As String
-        Dim Now As New GBasic.GBDate
-        Now.Value = DateAndTime.Now
+        Dim insertDate As New GBasic.GBDate
+        insertDate.Value = DateAndTime.Now
         AddNew = True
         ' An InternalRef is generated only when it is empty, as the trimmed OrderID, a dash, then
         ' GB.InternalRef. For example, OrderID " A12 " with GB.InternalRef "57" gives "A12-57". It
@@ -233,7 +233,7 @@ Friend Class GMOrder
             SQL = SQL & "," & Order.AccountingDate.DateVBtoSQL(mdb.BaseType)
             ' InsertDate is taken from the local clock at call time, not from Order.InsertDate.
             ' Update never writes it again.
-            SQL = SQL & "," & Now.DateTimeVBtoSQL(mdb.BaseType)           ' D InsertDATE
+            SQL = SQL & "," & insertDate.DateTimeVBtoSQL(mdb.BaseType)           ' D InsertDATE
             SQL = SQL & "," & Order.OrderID.VBtoSQL
             SQL = SQL & "," & Order.PaymentTransactionCode.VBtoSQL
             SQL = SQL & "," & Order.VoucherNumber.VBtoSQL

@@ -180,7 +180,7 @@ Public Class ConsumptionIdentifier
         If gTicketItem.IdentificationType <> GDeclaration.EIdentificationType.ENone _
             And gOrderItem.MainOrderItemID.Value <> "0" Then
             Dim tickets As New GBasic.GGenericCollection(Of GTicketItem)
-            Dim orderItems As New GOrderItem
+            Dim mainOrderItem As New GOrderItem
             ' Searches the tickets of the main order item within the same order. The first ticket
             ' with the same identification text and type becomes the main identifier. A failed
             ' query or no match leaves MainIdentifier Nothing.
@@ -189,7 +189,7 @@ Public Class ConsumptionIdentifier
                 For Each tick As GTicketItem In tickets
                     If tick.Identification.Value = gTicketItem.Identification.Value AndAlso
                             tick.IdentificationType = gTicketItem.IdentificationType AndAlso
-                            MOrderItem.GetOrderItem(partner, gOrderItem.MainOrderItemID, mdb, orderItems) Then
+                            MOrderItem.GetOrderItem(partner, gOrderItem.MainOrderItemID, mdb, mainOrderItem) Then
                         rc.MainIdentifier = New ConsumptionIdentifier
                         With rc.MainIdentifier
                             .TicketItemId = tick.TicketItemID.Value
@@ -198,9 +198,9 @@ Public Class ConsumptionIdentifier
                             .PermissionSerialNumber = tick.PermissionSerialNumber.Value
                             .ACPermissionSerialNumber = tick.ACPermissionSerialNumber.Value
                             .IntegrationStatus = tick.IntegrationStatus
-                            .ProductId = orderItems.ProductID.Value
-                            .ConsumerCategoryId = orderItems.ConsumerCategoryID.Value
-                            .PriceCategoryId = orderItems.PriceCategoryID.Value
+                            .ProductId = mainOrderItem.ProductID.Value
+                            .ConsumerCategoryId = mainOrderItem.ConsumerCategoryID.Value
+                            .PriceCategoryId = mainOrderItem.PriceCategoryID.Value
                             ' Shares the identification object with rc rather than cloning it; its
                             ' properties are read-only.
                             .Identification = rc.Identification

@@ -12,16 +12,16 @@ Namespace FENDEVOPersist
         ''' empty.
         ''' </summary>
         Public Shared Function Retrieve(catalog As CatalogDefinition, productId As String, consumerCategoryId As String, priceCategoryId As String, depth As PersistenceDepthEnum, mdb As GBasic.GMDB) As PublishedTicket
-            Dim gGTicket As New GPublishedTicket()
+            Dim dbTicket As New GPublishedTicket()
 
-            If Not GGlobal.MPublishedTicket.FindPublishedTicketByTicket(New GBasic.GBString(catalog.PartnerCompanyCode), New GBasic.GBString(catalog.PartnerCode), New GBasic.GBString(catalog.ContractCompanyCode), New GBasic.GBString(catalog.ContractCode), New GBasic.GBString(productId), New GBasic.GBString(consumerCategoryId), New GBasic.GBString(priceCategoryId), mdb, gGTicket) Then
+            If Not GGlobal.MPublishedTicket.FindPublishedTicketByTicket(New GBasic.GBString(catalog.PartnerCompanyCode), New GBasic.GBString(catalog.PartnerCode), New GBasic.GBString(catalog.ContractCompanyCode), New GBasic.GBString(catalog.ContractCode), New GBasic.GBString(productId), New GBasic.GBString(consumerCategoryId), New GBasic.GBString(priceCategoryId), mdb, dbTicket) Then
                 Return Nothing
             End If
 
-            Dim result = New PublishedTicket(gGTicket)
+            Dim result = New PublishedTicket(dbTicket)
 
             If depth = PersistenceDepthEnum.FullObjectTree Then
-                Dim gProperties = gGTicket.GetProperties(mdb)
+                Dim gProperties = dbTicket.GetProperties(mdb)
 
                 ' GetProperties may return Nothing, which leaves the property list empty.
                 If gProperties IsNot Nothing Then

@@ -167,12 +167,12 @@ Namespace FENDEVOPersist
         ''' adds each ticket followed by that ticket's attributes. Each step runs only if the
         ''' previous one succeeded.
         ''' </summary>
-        Private Shared Function StoreOrderItem(oi As GOrderItem, orderItem As AbstractOrderItem, partner As GPartner, o As GOrder, mdb As GMDB) As Boolean
-            Dim result As Boolean = o.AddNewOrderItem(oi, mdb, False)
+        Private Shared Function StoreOrderItem(dbOrderItem As GOrderItem, orderItem As AbstractOrderItem, partner As GPartner, dbOrder As GOrder, mdb As GMDB) As Boolean
+            Dim result As Boolean = dbOrder.AddNewOrderItem(dbOrderItem, mdb, False)
 
             If result Then
                 For Each item As AbstractAttribute In orderItem.Attributes
-                    Dim dbAttribute As GOrderItemAttribute = CreateDbAttribute(item, oi)
+                    Dim dbAttribute As GOrderItemAttribute = CreateDbAttribute(item, dbOrderItem)
                     result = dbAttribute.AddNew(mdb, False)
                     If Not result Then Exit For
                 Next
@@ -182,7 +182,7 @@ Namespace FENDEVOPersist
             If result And orderItem.GetType() Is GetType(TicketOrderItem) Then
                 For Each ticketItem As TicketItem In DirectCast(orderItem, TicketOrderItem).TicketItems
                     Dim dbTicketItem As GTicketItem = CreateDbTicketItem(partner, ticketItem)
-                    result = oi.AddNewTicketItem(dbTicketItem, mdb, False)
+                    result = dbOrderItem.AddNewTicketItem(dbTicketItem, mdb, False)
                     If Not result Then Exit For
 
                     For Each item As AbstractAttribute In ticketItem.Attributes
@@ -254,12 +254,12 @@ Namespace FENDEVOPersist
                 .Contact_ContactID.Value = ticketItem.ContactId
                 .ErrorCode = ticketItem.ErrorCode
                 .ErrorMessage.Value = ticketItem.ErrorMessage
-                ' Identification keeps the empty string unless the type is nonzero. ToString is
+                ' Identification keeps the empty string unless the type is not ENone. ToString is
                 ' only called in that case.
                 .Identification.Value = ""
                 .IdentificationType = GetIdentificationType(ticketItem)
 
-                If .IdentificationType <> 0 Then
+                If .IdentificationType <> GDeclaration.EIdentificationType.ENone Then
                     .Identification.Value = ticketItem.Identification.ToString()
                 End If
 
@@ -399,8 +399,8 @@ Namespace FENDEVOPersist
             Dim order As GOrder = Nothing
             Dim orderItem As GOrderItem = Nothing
 
-            ' Throws DatabaseException with GGlobal.Error when the line or its order cannot be
-            ' read. It never returns Nothing for a missing row.
+            ' Throws DatabaseException with GGlobal.Error when the query fails. A missing row, or
+            ' more than one, returns Nothing.
             If GGlobal.MOrderItem.GetOrderItemData(partnerCode, partnerCompanyCode, orderItemId, mdb, order, orderItem) Then
                 Return RetrieveOrderTree(order, depth, mdb)
             End If
@@ -416,7 +416,7 @@ Namespace FENDEVOPersist
             Dim order As GOrder = Nothing
 
             ' Only the first match for the catalog's partner and contract keys is loaded. When
-            ' none is found, DatabaseException is thrown.
+            ' none is found, Nothing is returned; a failed query throws DatabaseException.
             If GGlobal.MOrder.FindFirstByOrderId(catalog.PartnerCompanyCode, catalog.PartnerCode, catalog.ContractCompanyCode, catalog.ContractCode, orderId, mdb, order) = True Then
                 Return RetrieveOrderTree(order, depth, mdb)
             End If

@@ -126,11 +126,11 @@ Namespace FENDEVOPersist
 
             ' OrderItemType
             If result.GetType() Is GetType(OrderItem) Then
-                Dim tmp = DirectCast(result, OrderItem)
-                tmp.CanceledQuantity = dbItem.CanceledQuantity
-                tmp.ReservationNumber = dbItem.ReservationNumber.Value
-                tmp.ErrorCode = dbItem.ErrorCode
-                tmp.ErrorMessage = dbItem.ErrorMessage.Value
+                Dim merchandiseItem = DirectCast(result, OrderItem)
+                merchandiseItem.CanceledQuantity = dbItem.CanceledQuantity
+                merchandiseItem.ReservationNumber = dbItem.ReservationNumber.Value
+                merchandiseItem.ErrorCode = dbItem.ErrorCode
+                merchandiseItem.ErrorMessage = dbItem.ErrorMessage.Value
             End If
 
             If result.GetType() Is GetType(TicketOrderItem) Then

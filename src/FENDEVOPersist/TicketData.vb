@@ -91,9 +91,7 @@ Public Class BarcodeIdentification
   ''' throws NullReferenceException.
   ''' </summary>
   Public Function CompareTo(ByVal other As BarcodeIdentification) As Integer Implements IComparable(Of BarcodeIdentification).CompareTo
-    Dim rc As Integer
-    rc = Me.ToString.CompareTo(other.ToString)
-    Return rc
+    Return Me.ToString.CompareTo(other.ToString)
   End Function
 
   Public Overrides Function Clone() As AbstractIdentification
@@ -151,7 +149,7 @@ Public Class DataCarrierDescriptor
   ''' ignored, and a chip id containing "-" shifts every field.
   ''' </summary>
   Public Sub New(ByVal dataCarrierString As String)
-    Dim parts() As String = dataCarrierString.Split(CType("-", Char))
+    Dim parts() As String = dataCarrierString.Split("-"c)
     Me._ChipId = parts(0)
     Me._SerialNumber = parts(1)
     Me._LuhnNumber = CType(parts(2), Short)
