@@ -7,10 +7,10 @@ Public Class GCounter
     Public Sub New(ByVal Key As String,
                    ByVal value As Integer)
         CKey.Value = Key
-        ' CValue starts at 0 when the parameterless constructor is used.
         CValue = value
     End Sub
 
+    ' CValue starts at 0 when the parameterless constructor is used.
     Public Sub New()
 
     End Sub

@@ -211,9 +211,7 @@ Public Class GM370WebCashDesk
     ''' in InitWithResult.
     ''' </summary>
     Private Function GetFieldList() As String
-        Dim req As String
-        req = "CompanyCode,ContractorId,CashDeskId,ClientID,UserName,Password,TicketSellerId,TicketSellerName,PointOfSaleName"
-        Return req
+        Return "CompanyCode,ContractorId,CashDeskId,ClientID,UserName,Password,TicketSellerId,TicketSellerName,PointOfSaleName"
     End Function
 
     ''' <summary>

@@ -150,11 +150,7 @@ Friend Class GMContract
     ' GetFieldList
     '--------------------
     Private Function GetFieldList() As String
-        Dim str As String
-
-        str = "CompanyCode,Code,Label,CashDeskModelCompanyCode,CashDeskModelCode"
-
-        Return str
+        Return "CompanyCode,Code,Label,CashDeskModelCompanyCode,CashDeskModelCode"
     End Function
     '--------------------
     ' InitWithResult

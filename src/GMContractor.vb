@@ -52,7 +52,7 @@ Friend Class GMContractor
     ''' </summary>
     Public Function AddNew(Contractor As GContractor, GCommit As Boolean) As Boolean
         Dim insertDate As New GBasic.GBDate
-        Dim mvarSQL As String
+        Dim Sql As String
         If Not CheckDatabaseType(GGlobal.MDB.BaseType) Then
             Return False
         End If
@@ -66,17 +66,17 @@ Friend Class GMContractor
         End If
         If AddNew Then
             With Contractor
-                mvarSQL = "INSERT INTO Contractor(Partner_CompanyCode,Partner_Code,Contract_CompanyCode,Contract_Code,InsertDate,Contractor)"
-                mvarSQL = mvarSQL & "VALUES (" & .Partner_CompanyCode.VBtoSQL()
+                Sql = "INSERT INTO Contractor(Partner_CompanyCode,Partner_Code,Contract_CompanyCode,Contract_Code,InsertDate,Contractor)"
+                Sql = Sql & "VALUES (" & .Partner_CompanyCode.VBtoSQL()
                 ' Partner_Code and Contract_Code are always stored as 'GESKI', whatever the object
                 ' holds.
-                mvarSQL = mvarSQL & ", 'GESKI'," & .Contract_CompanyCode.VBtoSQL()
-                mvarSQL = mvarSQL & ",'GESKI'," & insertDate.LongDateTimeVBtoSQL(GGlobal.MDB.BaseType)
-                mvarSQL = mvarSQL & "," & .Contractor.VBtoSQL()
-                mvarSQL = mvarSQL & ")"
+                Sql = Sql & ", 'GESKI'," & .Contract_CompanyCode.VBtoSQL()
+                Sql = Sql & ",'GESKI'," & insertDate.LongDateTimeVBtoSQL(GGlobal.MDB.BaseType)
+                Sql = Sql & "," & .Contractor.VBtoSQL()
+                Sql = Sql & ")"
             End With
 
-            AddNew = GGlobal.MDB.ExecuteQuery(mvarSQL)
+            AddNew = GGlobal.MDB.ExecuteQuery(Sql)
         End If
 
         If GCommit Then
@@ -92,7 +92,7 @@ Friend Class GMContractor
         If Not CheckDatabaseType(GGlobal.MDB.BaseType) Then
             Return True
         End If
-        Dim mvarSQL As String
+        Dim Sql As String
         Delete = True
 
         If GCommit Then
@@ -100,12 +100,12 @@ Friend Class GMContractor
         End If
         If Delete Then
             With Contractor
-                mvarSQL = "DELETE FROM Contractor"
+                Sql = "DELETE FROM Contractor"
                 ' Only the two company codes filter the delete, so every row for that pair is
                 ' removed.
-                mvarSQL = mvarSQL & " WHERE Partner_CompanyCode" & .Partner_CompanyCode.VBtoSQLEgal()
-                mvarSQL = mvarSQL & " AND Contract_CompanyCode" & .Contract_CompanyCode.VBtoSQLEgal()
-                Delete = GGlobal.MDB.ExecuteQuery(mvarSQL)
+                Sql = Sql & " WHERE Partner_CompanyCode" & .Partner_CompanyCode.VBtoSQLEgal()
+                Sql = Sql & " AND Contract_CompanyCode" & .Contract_CompanyCode.VBtoSQLEgal()
+                Delete = GGlobal.MDB.ExecuteQuery(Sql)
             End With
         End If
 
@@ -123,7 +123,7 @@ Friend Class GMContractor
             Return True
         End If
 
-        Dim mvarSQL As String
+        Dim Sql As String
         Delete = True
 
         If GCommit Then
@@ -131,10 +131,10 @@ Friend Class GMContractor
         End If
         If Delete Then
             With Partner_CompanyCode
-                mvarSQL = "DELETE FROM Contractor"
-                mvarSQL = mvarSQL & " WHERE Partner_CompanyCode" & Partner_CompanyCode.VBtoSQLEgal()
-                mvarSQL = mvarSQL & " AND Contract_CompanyCode" & Contract_CompanyCode.VBtoSQLEgal()
-                Delete = GGlobal.MDB.ExecuteQuery(mvarSQL)
+                Sql = "DELETE FROM Contractor"
+                Sql = Sql & " WHERE Partner_CompanyCode" & Partner_CompanyCode.VBtoSQLEgal()
+                Sql = Sql & " AND Contract_CompanyCode" & Contract_CompanyCode.VBtoSQLEgal()
+                Delete = GGlobal.MDB.ExecuteQuery(Sql)
             End With
         End If
 

@@ -64,11 +64,7 @@ Friend Class GMCounter
 
 
     Private Function GetFieldList() As String
-        Dim str As String
-
-        str = "CKey, CValue"
-
-        Return str
+        Return "CKey, CValue"
     End Function
 
     ''' <summary>

@@ -1,6 +1,6 @@
 ''' <summary>
-''' Reads and writes the Partner table, whose rows are keyed by CompanyCode plus Code; every query
-''' selects or writes the same ten columns.
+''' Reads and writes the Partner table, whose rows are keyed by CompanyCode plus Code; SELECT and
+''' INSERT use the same ten columns.
 ''' </summary>
 Class GMPartner
     Public Function Find(CompanyCode As GBasic.GBString, Code As GBasic.GBString, mdb As GBasic.GMDB, ByRef Partner As GPartner) As Boolean
@@ -251,12 +251,8 @@ Class GMPartner
     End Function
 
     Private Function GetFieldList() As String
-        Dim FieldList As String
-
         ' InitWithResult reads by column name, so every column it reads must appear here.
-        FieldList = "CompanyCode,Code,Label,UserCompanyCode,UserCode,CashDeskCompanyCode,CashDeskCode,Anonymous_CompanyCode,Anonymous_ContactID,Type"
-
-        GetFieldList = FieldList
+        GetFieldList = "CompanyCode,Code,Label,UserCompanyCode,UserCode,CashDeskCompanyCode,CashDeskCode,Anonymous_CompanyCode,Anonymous_ContactID,Type"
     End Function
     ''' <summary>
     ''' Fills the members of an existing Partner, so Partner and its members must already exist.

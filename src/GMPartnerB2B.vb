@@ -54,10 +54,10 @@ Class GMPartnerB2B
             While result.EOF = False
                 ' In Visual Basic, Dim As New inside the loop body creates a fresh object on every
                 ' pass.
-                Dim nP As New GPartnerB2B
-                InitWithResult(result, nP)
+                Dim PartnerB2B As New GPartnerB2B
+                InitWithResult(result, PartnerB2B)
                 ' Rows are appended to the caller's collection; entries already in it are kept.
-                PartnerB2Bs.Add(nP)
+                PartnerB2Bs.Add(PartnerB2B)
                 result.MoveNext()
             End While
         Else
@@ -205,12 +205,8 @@ Class GMPartnerB2B
         Delete = GSuccess
     End Function
     Private Function GetFieldList() As String
-        Dim FieldList As String
-
         ' InitWithResult reads by column name, so every column it reads must appear here.
-        FieldList = "Partner_CompanyCode,Partner_Code,ContractCustomer_CompanyCode,ContractCustomer_Code,TicketSellerID"
-
-        GetFieldList = FieldList
+        GetFieldList = "Partner_CompanyCode,Partner_Code,ContractCustomer_CompanyCode,ContractCustomer_Code,TicketSellerID"
     End Function
     Private Sub InitWithResult(result As GBasic.GMDBResultSet, ByRef PartnerB2B As GPartnerB2B)
         '________________________________________________________________________________

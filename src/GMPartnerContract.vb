@@ -217,15 +217,15 @@ Class GMPartnerContract
 
         Dim result As GBasic.GMDBResultSet = Nothing
         Dim SelectString As String
-        Dim lngChanged As Integer
+        Dim nbr As Integer
         Dim PartnerContract As GPartnerContract
 
         SelectString = "SELECT " & GetFieldList()
         SelectString = SelectString + " FROM PartnerContract"
         SelectString = SelectString + " WHERE Contract_CompanyCode" & Contract.CompanyCode.VBtoSQLEgal
         SelectString = SelectString + " AND Contract_Code" & Contract.Code.VBtoSQLEgal
-        GetContracts = GGlobal.MDB.ExecuteQueryWithResult(SelectString, result, lngChanged)
-        GetContracts = GetContracts And lngChanged > 0
+        GetContracts = GGlobal.MDB.ExecuteQueryWithResult(SelectString, result, nbr)
+        GetContracts = GetContracts And nbr > 0
 
 
         If GetContracts Then
@@ -372,11 +372,7 @@ Class GMPartnerContract
 
     Private Function GetFieldList() As String
 
-        Dim FieldList As String
-
-        FieldList = "Partner_CompanyCode,Partner_Code,Contract_CompanyCode,Contract_Code,ClientID,Login,Password,LastPublishDate,LastPublishState,PublishType,DepotAllowed,FavouriteDomain"
-
-        GetFieldList = FieldList
+        GetFieldList = "Partner_CompanyCode,Partner_Code,Contract_CompanyCode,Contract_Code,ClientID,Login,Password,LastPublishDate,LastPublishState,PublishType,DepotAllowed,FavouriteDomain"
 
     End Function
 

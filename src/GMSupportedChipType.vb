@@ -103,8 +103,7 @@ Public Class GMSupportedChipType
     ''' Shared by SELECT and INSERT, so one change alters both.
     ''' </summary>
     Private Function GetFieldList() As String
-        Dim GResult As String = "CompanyCode,ChipTypeCode,ChipTypeLabel"
-        Return GResult
+        Return "CompanyCode,ChipTypeCode,ChipTypeLabel"
     End Function
 
     Private Sub InitWithResult(ByVal result As GBasic.GMDBResultSet, ByRef SupportedChipType As GSupportedChipType)

@@ -70,9 +70,7 @@ Friend Class GMSupportedLanguage
 	End Function
 
 	Private Function GetFieldList() As String
-		Dim FieldList As String
-		FieldList = "CompanyCode,LanguageCode"
-		Return FieldList
+		Return "CompanyCode,LanguageCode"
 	End Function
 
 	Private Sub InitWithResult(ByVal result As GMDBResultSet, ByRef SupportedLanguage As GSupportedLanguage)

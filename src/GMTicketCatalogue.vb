@@ -17,7 +17,7 @@ Friend Class GMTicketCatalogue
     Public Function Find(ByVal Partner_CompanyCode As GBString, ByVal Partner_Code As GBString, ByVal Contract_CompanyCode As GBString, ByVal Contract_Code As GBString, ByVal mdb As GMDB, ByRef TicketCatalogue As GTicketCatalogue) As Boolean
         Dim rs As GMDBResultSet = Nothing
         Dim SQL As String
-        Dim r As Boolean
+        Dim found As Boolean
 
         ' On a DBFile base no query is run and the error goes to GB.Error, not GGlobal.Error.
         If Not CheckDatabaseType(mdb.BaseType) Then Return False
@@ -27,10 +27,10 @@ Friend Class GMTicketCatalogue
         SQL = SQL & " AND Partner_Code" & Partner_Code.VBtoSQLEgal
         SQL = SQL & " AND Contract_CompanyCode" & Contract_CompanyCode.VBtoSQLEgal
         SQL = SQL & " AND Contract_Code" & Contract_Code.VBtoSQLEgal
-        r = mdb.ExecuteQueryWithResultNoNbr(SQL, rs)
+        found = mdb.ExecuteQueryWithResultNoNbr(SQL, rs)
         ' A query that returns no row counts as a failure, the same as a failed query.
-        r = r AndAlso Not rs.EOF
-        If r Then
+        found = found AndAlso Not rs.EOF
+        If found Then
             ' Only the first row is read, since the four codes form the key.
             InitWithResult(rs, mdb.BaseType, TicketCatalogue)
         Else
@@ -43,7 +43,7 @@ Friend Class GMTicketCatalogue
         ' Closed on both the found and the not-found paths.
         If rs IsNot Nothing Then rs.Close()
         CollectGarbage()
-        Return r
+        Return found
     End Function
 
     Public Function AddNew(ByVal TicketCatalogue As GTicketCatalogue, ByVal GCommit As Boolean) As Boolean
@@ -51,11 +51,11 @@ Friend Class GMTicketCatalogue
         Dim ok As Boolean
         ' InsertDate comes from the local clock at call time, not from the object. It is never
         ' copied back into TicketCatalogue, so only Find fills a catalogue's InsertDate.
-        Dim wnow As New GBDate
+        Dim insertDate As New GBDate
 
         If Not CheckDatabaseType(GGlobal.MDB.BaseType) Then Return False
 
-        wnow.Value = Now
+        insertDate.Value = Now
         ok = True
         If GCommit Then ok = MDB.BeginTransaction()
 
@@ -66,7 +66,7 @@ Friend Class GMTicketCatalogue
             SQL = SQL & "," & TicketCatalogue.Contract_CompanyCode.VBtoSQL
             SQL = SQL & "," & TicketCatalogue.Contract_Code.VBtoSQL
             ' The date literal format depends on the database driver type.
-            SQL = SQL & "," & wnow.LongDateTimeVBtoSQL(MDB.BaseType)
+            SQL = SQL & "," & insertDate.LongDateTimeVBtoSQL(MDB.BaseType)
             SQL = SQL & "," & TicketCatalogue.Catalogue.VBtoSQL
             SQL = SQL & ")"
             ok = MDB.ExecuteQuery(SQL)
@@ -188,12 +188,9 @@ Friend Class GMTicketCatalogue
     End Function
 
     Private Function GetFieldList() As String
-        Dim FieldList As String
-
         ' Must name every column InitWithResult reads. Columns are read by name, so their order
         ' does not matter.
-        FieldList = "Partner_CompanyCode,Partner_Code,Contract_CompanyCode,Contract_Code,InsertDate,Catalogue"
-        Return FieldList
+        Return "Partner_CompanyCode,Partner_Code,Contract_CompanyCode,Contract_Code,InsertDate,Catalogue"
     End Function
 
     Private Sub InitWithResult(ByVal result As GMDBResultSet, ByVal BaseType As GBasic.GDeclaration.EDBDriverType, ByRef TicketCatalogue As GTicketCatalogue)

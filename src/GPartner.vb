@@ -138,8 +138,8 @@ Public Class GPartner
         Return GGlobal.MPartnerContract.Delete(CompanyCode, Code, GCommit)
     End Function
     ''' <summary>
-    ''' When the lookup fails, a new empty collection is returned instead of the one passed in, so
-    ''' callers never get Nothing or a partly filled list.
+    ''' When the lookup fails, a new empty collection is returned instead of the partly filled one,
+    ''' so callers never get Nothing or a partly filled list.
     ''' </summary>
     Public Function GetB2Bs() As GCollectionGPartnerB2B
         Dim b2Bs As New GCollectionGPartnerB2B
@@ -244,26 +244,26 @@ Public Class GPartner
             Do While (Not rs.EOF)
                 code.SQLToVB(rs.rdoColumns(CodeField).Value)
                 companyCode.SQLToVB(rs.rdoColumns(CompanyCodeField).Value)
-                Dim l As New GItem
-                l.Code = code.Value
-                l.Suffix = companyCode.Value
-                Dim iCount As Integer
+                Dim item As New GItem
+                item.Code = code.Value
+                item.Suffix = companyCode.Value
+                Dim width As Integer
                 If (bDisplayCompanyCode) Then
                     ' The width comes from the raw column text. For example, code "AB" with
                     ' company "X1" gives width 6, so "AB-X1" becomes "AB-X1 ". Without the
                     ' company, the width is 3 and the label starts "AB ".
-                    iCount = rs.rdoColumns(CodeField).Value.ToString.Length + 4
-                    l.Label = (code.Value & "-" & companyCode.Value).PadRight(iCount)
+                    width = rs.rdoColumns(CodeField).Value.ToString.Length + 4
+                    item.Label = (code.Value & "-" & companyCode.Value).PadRight(width)
                 Else
-                    iCount = rs.rdoColumns(CodeField).Value.ToString.Length + 1
-                    l.Label = code.Value.PadRight(iCount)
+                    width = rs.rdoColumns(CodeField).Value.ToString.Length + 1
+                    item.Label = code.Value.PadRight(width)
                 End If
 
                 ' The code wrapper is reused for the label column. This is harmless only because
                 ' it is reloaded at the top of each row.
                 code.SQLToVB(rs.rdoColumns(labelField).Value)
-                l.Label += " " & code.Value
-                partnerList.Add(l)
+                item.Label += " " & code.Value
+                partnerList.Add(item)
 
                 rs.MoveNext()
             Loop

@@ -8,7 +8,7 @@ Public Class GPartnerB2B
     ' Private members
     Private mvarPartner_CompanyCode As New GBString
     Private mvarPartner_Code As New GBString
-    Private mvarContracCustomer_CompanyCode As New GBString
+    Private mvarContractCustomer_CompanyCode As New GBString
     Private mvarContractCustomer_Code As New GBString
 
     Private mvarTicketSellerID As New GBString
@@ -25,7 +25,7 @@ Public Class GPartnerB2B
     Public Sub New(Partner As GPartner, ContractCust_Company As GBString, ContractCust_Code As GBString, TicketSellerID As GBString)
         mvarPartner_CompanyCode.Value = Partner.CompanyCode.Value
         mvarPartner_Code.Value = Partner.Code.Value
-        mvarContracCustomer_CompanyCode.Value = ContractCust_Company.Value
+        mvarContractCustomer_CompanyCode.Value = ContractCust_Company.Value
         mvarContractCustomer_Code.Value = ContractCust_Code.Value
         mvarTicketSellerID.Value = TicketSellerID.Value
     End Sub
@@ -51,10 +51,10 @@ Public Class GPartnerB2B
 
     Public Property ContracCustomer_CompanyCode() As GBString
         Get
-            Return (mvarContracCustomer_CompanyCode)
+            Return (mvarContractCustomer_CompanyCode)
         End Get
         Set(ByVal value As GBString)
-            mvarContracCustomer_CompanyCode = value
+            mvarContractCustomer_CompanyCode = value
         End Set
     End Property
 

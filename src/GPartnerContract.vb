@@ -292,11 +292,11 @@ Public Class GPartnerContract
     ''' </summary>
     Public Overrides Function Equals(obj As Object) As Boolean
         If TypeOf (obj) Is GPartnerContract Then
-            Dim contract As GPartnerContract = obj
-            Return Partner_CompanyCode.Value = contract.Partner_CompanyCode.Value _
-                And Partner_Code.Value = contract.Partner_Code.Value _
-                And Contract_CompanyCode.Value = contract.Contract_CompanyCode.Value _
-                And Contract_Code.Value = contract.Contract_Code.Value
+            Dim other As GPartnerContract = obj
+            Return Partner_CompanyCode.Value = other.Partner_CompanyCode.Value _
+                And Partner_Code.Value = other.Partner_Code.Value _
+                And Contract_CompanyCode.Value = other.Contract_CompanyCode.Value _
+                And Contract_Code.Value = other.Contract_Code.Value
         End If
         Return False
     End Function

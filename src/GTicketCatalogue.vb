@@ -37,8 +37,8 @@ Public Class GTicketCatalogue
         End Set
     End Property
     ''' <summary>
-    ''' Read-only. The only way to set it is the constructor that takes a partner contract, so an
-    ''' instance from New() keeps an empty contract code.
+    ''' Read-only. It is set by the constructor that takes a partner contract or filled by Find, so
+    ''' an instance from New() keeps an empty contract code until then.
     ''' </summary>
     Public ReadOnly Property Contract_Code() As GBasic.GBString
         Get
