@@ -7,14 +7,12 @@ Public Class GConfig
     Public SupportedManufacturers As New List(Of GSupportedManufacturer)
 
     Public Sub New(CompanyCode As String)
-        ' Copies the value into the field's own GBString instead of keeping a reference to the
-        ' caller's object.
+        ' Copies the company code into the field's own GBString.
         mvarCompanyCode.Value = CompanyCode
         mvarACType = GDeclaration.EControlType.EDTACTNone
         mvarSaleTimeLimit.SetDateTimeNull()
-        ' Adds up every value of EPublishWarning. If the members are distinct powers of two, such
-        ' as 1, 2 and 4, the result is 7, meaning every warning is enabled. A value shared by two
-        ' member names is added twice.
+        ' Adds up every value of EPublishWarning: the members are distinct powers of two, so the
+        ' sum (15) means every warning is enabled.
         For Each warnLevel As Integer In [Enum].GetValues(GetType(GDeclaration.EPublishWarning))
             mvarPublishWarning += warnLevel
         Next

@@ -129,8 +129,7 @@ Public NotInheritable Class GDataProxy
     End Function
 
     ''' <summary>
-    ''' Replaces the dictionaries rather than clearing them, so objects already returned to callers
-    ''' remain usable. This is the only way to drop cached misses.
+    ''' Replaces the dictionaries with empty ones. This is the only way to drop cached misses.
     ''' </summary>
     Public Shared Sub Reset()
         _partners = New Dictionary(Of String, GPartner)

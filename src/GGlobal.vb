@@ -53,8 +53,8 @@ Module GGlobal
         Dim dNull As New GBasic.GBDate
         dNull.SetDateNull()
 
-        Dim bNullDate As New GBasic.GBDate(d)
-        If bNullDate.IsInfTo(dNull) Then
+        Dim dateToCheck As New GBasic.GBDate(d)
+        If dateToCheck.IsInfTo(dNull) Then
             d = dNull.Value
         End If
     End Sub

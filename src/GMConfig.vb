@@ -154,7 +154,7 @@ Friend Class GMConfig
             sSQL &= "," & Config.B2CPaymentMoreInfoCompanyCode.VBtoSQL
             sSQL &= "," & Config.B2CPaymentMoreInfoCode.VBtoSQL
             sSQL &= "," & Config.SaleTimeLimit.DateTimeVBtoSQL(GGlobal.MDB.BaseType)
-            sSQL &= "," & CInt(Config.ACType)
+            sSQL &= "," & Config.ACType
             sSQL &= "," & Config.OrderPaymentTypeCompanyCode.VBtoSQL
             sSQL &= "," & Config.OrderPaymentTypeCode.VBtoSQL
             sSQL &= "," & Config.PublishWarning

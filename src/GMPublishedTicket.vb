@@ -33,7 +33,7 @@ Friend Class GMPublishedTicket
 			InitWithResult(result, GGlobal.MDB.BaseType, PublishedTicket)
 		Else
 			If recordCount = 0 Then
-				GGlobal.Error.message.Message = GGlobal.MMessage.FindMessage(4, 0)
+				GGlobal.Error.message.Message = GGlobal.MMessage.FindMessage(GDeclaration.EDomain.EMPublishedTicket, EMPublishedTicket.ErrNotFound)
 			End If
 			GGlobal.Error.Class = Me.GetType.Name
 			GGlobal.Error.Method = System.Reflection.MethodBase.GetCurrentMethod.Name
@@ -67,7 +67,7 @@ Friend Class GMPublishedTicket
 		Sql = Sql & " AND PriceGroupCode" & PriceGroupCode.VBtoSQLEgal
 		Sql = Sql & " AND TicketCompanyCode" & Ticket_CompanyCode.VBtoSQLEgal
 		Sql = Sql & " AND TicketCode" & Ticket_Code.VBtoSQLEgal
-		Sql = Sql & " AND TicketUsage=" & CStr(TicketUsage)
+		Sql = Sql & " AND TicketUsage=" & TicketUsage
 		
 		Successfull = GGlobal.MDB.ExecuteQueryWithResult(Sql, result, recordCount) And (recordCount = 1)
 		
@@ -75,7 +75,7 @@ Friend Class GMPublishedTicket
 			InitWithResult(result, GGlobal.MDB.BaseType, PublishedTicket)
 		Else
 			If recordCount = 0 Then
-				GGlobal.Error.message.Message = GGlobal.MMessage.FindMessage(4, 0)
+				GGlobal.Error.message.Message = GGlobal.MMessage.FindMessage(GDeclaration.EDomain.EMPublishedTicket, EMPublishedTicket.ErrNotFound)
 			End If
 			GGlobal.Error.Class = Me.GetType.Name
 			GGlobal.Error.Method = System.Reflection.MethodBase.GetCurrentMethod.Name
@@ -209,8 +209,6 @@ Friend Class GMPublishedTicket
 		Sql = Sql & " AND ConsumerCategoryID" & ConsumerCategoryID.VBtoSQLEgal
 		Sql = Sql & " AND PriceCategoryID" & PriceCategoryID.VBtoSQLEgal
 		
-		' The row count is taken from mdb, not GGlobal.MDB, to match the connection the query ran
-		' on.
 		Successfull = mdb.ExecuteQueryWithResult(Sql, result, recordCount)
 		Successfull = Successfull And (recordCount = 1)
 		
@@ -218,7 +216,7 @@ Friend Class GMPublishedTicket
 			InitWithResult(result, mdb.BaseType, PublishedTicket)
 		Else
 			If recordCount = 0 Then
-				GGlobal.Error.message.Message = GGlobal.MMessage.FindMessage(4, 0)
+				GGlobal.Error.message.Message = GGlobal.MMessage.FindMessage(GDeclaration.EDomain.EMPublishedTicket, EMPublishedTicket.ErrNotFound)
 			End If
 			GGlobal.Error.Class = Me.GetType.Name
 			GGlobal.Error.Method = System.Reflection.MethodBase.GetCurrentMethod.Name
@@ -261,8 +259,8 @@ Friend Class GMPublishedTicket
 			Sql = Sql & "," & PublishedTicket.PriceGroupCode.VBtoSQL
 			Sql = Sql & "," & PublishedTicket.TicketCompanyCode.VBtoSQL
 			Sql = Sql & "," & PublishedTicket.TicketCode.VBtoSQL
-			Sql = Sql & "," & CStr(PublishedTicket.TicketMinUnit)
-			Sql = Sql & "," & CStr(PublishedTicket.TicketUsage)
+			Sql = Sql & "," & PublishedTicket.TicketMinUnit
+			Sql = Sql & "," & PublishedTicket.TicketUsage
 			Sql = Sql & "," & PublishedTicket.PriceCategoryID.VBtoSQL
 			Sql = Sql & "," & PublishedTicket.ProductID.VBtoSQL
 			Sql = Sql & "," & PublishedTicket.ConsumerCategoryID.VBtoSQL
@@ -442,7 +440,6 @@ Friend Class GMPublishedTicket
 		Dim result As GBasic.GMDBResultSet = Nothing
 		Dim Successfull As Boolean
 		Dim Sql As String
-		Dim s As New GBasic.GBString
 		Dim pt As GPublishedTicket
 		Dim Col As New Collection
 		Dim recordCount As Integer

@@ -46,7 +46,7 @@ Friend Class GMSupportedLanguage
 			SQL = "INSERT INTO SupportedLanguage(CompanyCode,LanguageCode)"
 			SQL = SQL & "VALUES (" & SupportedLanguage.CompanyCode.VBtoSQL
 			' Stored as the numeric enum value; InitWithResult casts it back to EListLanguage.
-			SQL = SQL & "," & CStr(SupportedLanguage.LanguageCode)
+			SQL = SQL & "," & SupportedLanguage.LanguageCode
 			SQL = SQL & ")"
 			ok = MDB.ExecuteQuery(SQL)
 		End If
