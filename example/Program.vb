@@ -56,8 +56,8 @@ Module Program
         Dim found = FENDEVOFollowUp.GOrderFilter.GetAllOrders(New FENDEVOFollowUp.GOrderFilter With {.CompanyCode = "C1", .OrderId = "A*"}, mdb)
         Console.WriteLine("Orders found for A*: {0}", String.Join(", ", found.Select(Function(v) v.Id.Value & " " & v.OrderAmount.ToString("0.00"))))
 
-        Dim anna As New GB2CContact With {.CompanyCode = New GBasic.GBString("C1"), .ContactID = New GBasic.GBString("0100001"), .LastName = New GBasic.GBString("Muster")}
-        Console.WriteLine("Contact {0} added: {1}; last number of desk 01: {2}", anna.ContactID.Value, anna.AddNew(mdb, True), GGDta.GetLastContactID(anna.CompanyCode, New GBasic.GBString("01"), mdb))
+        Dim contact As New GB2CContact With {.CompanyCode = New GBasic.GBString("C1"), .ContactID = New GBasic.GBString("0100001"), .LastName = New GBasic.GBString("Muster")}
+        Console.WriteLine("Contact {0} added: {1}; last number of desk 01: {2}", contact.ContactID.Value, contact.AddNew(mdb, True), GGDta.GetLastContactID(contact.CompanyCode, New GBasic.GBString("01"), mdb))
         Return 0
     End Function
 End Module

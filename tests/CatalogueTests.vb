@@ -1,10 +1,9 @@
-Imports System.IO
 Imports Xunit
 Imports FendeVo.FENDEVOPersist
 
 ''' <summary>
 ''' Ticket catalogue and contractor data of a partner contract (SQL Server only), published tickets
-''' and their properties, and their reads (J24-J26).
+''' and their properties, and their reads.
 ''' </summary>
 Public Class CatalogueTests
     Private Const NotFound As String = "The published ticket was not found"
@@ -16,7 +15,7 @@ Public Class CatalogueTests
     <Fact>
     Public Sub TicketCatalogue_StoredReadAndDeleted()
         Dim mdb = StartOnSqlServer()
-        Dim pc = Contract("P1", "K1")
+        Dim pc = NewPartnerContract("P1", "K1")
         Assert.True(New GTicketCatalogue(pc, "<catalogue/>").AddNew(True))
         Dim cat As New GTicketCatalogue
         Assert.True(pc.GetTicketCatalogue(mdb, cat))
@@ -37,7 +36,7 @@ Public Class CatalogueTests
     <Fact>
     Public Sub Contractor_StoredAsAddNewDoes_ReadForThePartnerContract()
         Dim mdb = StartOnSqlServer()
-        Dim pc = Contract("P1", "K1")
+        Dim pc = NewPartnerContract("P1", "K1")
         Assert.True(GGDta.ExecuteQuery("INSERT INTO Contractor VALUES ('C1', 'GESKI', 'C2', 'GESKI', '2024-05-06 07:08:09.000', '<contractor/>')"))
         Dim contractor As New GContractor
         Assert.True(pc.GetContractor(mdb, contractor))
@@ -68,7 +67,7 @@ Public Class CatalogueTests
     Public Sub CatalogueAndContractor_OnAccessDsn_Refuse()
         Assert.True(GGDta.Init())
         Dim mdb = OwnConnection()
-        Dim pc = Contract("P1", "K1")
+        Dim pc = NewPartnerContract("P1", "K1")
         Dim catalogue As New GTicketCatalogue(pc, "<catalogue/>")
         Assert.False(catalogue.AddNew(True))
         Assert.Equal("Only implemented on SQL SERVER database", LastError.message.Message)
@@ -88,7 +87,7 @@ Public Class CatalogueTests
     Public Sub PublishedTicket_WithProperties_StoredAndFound()
         Assert.True(GGDta.Init())
         Dim mdb = OwnConnection()
-        Dim ticket = Publish(Contract("P1", "K1"), "PR1", "Zone=A", "Days=3")
+        Dim ticket = Publish(NewPartnerContract("P1", "K1"), "PR1", "Zone=A", "Days=3")
         Assert.InRange(ticket.InsertDate.Value, Now.AddMinutes(-1), Now)
         Dim found As New GPublishedTicket
         Assert.True(found.Find(S("C1"), S("C1"), S("P1"), S("C2"), S("K1"), S("C1"), S("T1"), 2, S("C1"), S("G1")))
@@ -113,7 +112,7 @@ Public Class CatalogueTests
     <Fact>
     Public Sub PublishedTickets_ReadForAPartnerContract()
         Dim mdb = StartOnSqlServer()
-        Dim pc = Contract("P1", "K1")
+        Dim pc = NewPartnerContract("P1", "K1")
         Dim first = Publish(pc, "PR1", "Zone=A")
         Dim second = Publish(pc, "PR2")
         Publish(pc, "PR1", "CC1", "PC2", {})
@@ -129,7 +128,7 @@ Public Class CatalogueTests
         Dim all As New GCollectionGPublishedTicket
         Assert.True(pc.GetAllPublishedTicket(all))
         Assert.Equal({"PR1", "PR1", "PR2"}, all.Select(Function(t) t.ProductID.Value).OrderBy(Function(p) p))
-        Assert.False(Contract("P1", "K2").GetAllPublishedTicket(New GCollectionGPublishedTicket))
+        Assert.False(NewPartnerContract("P1", "K2").GetAllPublishedTicket(New GCollectionGPublishedTicket))
 
         Assert.Equal(first.InternalRef.Value, GDataProxy.GetPublishedTicket(pc, "PR1", "CC1", "PC1").InternalRef.Value)
         Dim partnerKey As New GBasic.GCodeAndCompany("P1", "C1"), contractKey As New GBasic.GCodeAndCompany("K1", "C2")
@@ -149,11 +148,11 @@ Public Class CatalogueTests
     <Fact>
     Public Sub PublishedTicket_RetrieveAndRetrieveAll_OfACatalog()
         Dim mdb = StartOnSqlServer()
-        Dim catalog = StoreCatalog(Contract("P1", "K1"), mdb)
-        Dim empty = StoreCatalog(Contract("P1", "K2"), mdb)
-        Publish(Contract("P1", "K1"), "PR2", "Zone=B")
-        Publish(Contract("P1", "K1"), "PR1", "Zone=A", "Days=3")
-        Publish(Contract("P1", "K1"), "PR3")
+        Dim catalog = StoreCatalog(NewPartnerContract("P1", "K1"), mdb)
+        Dim empty = StoreCatalog(NewPartnerContract("P1", "K2"), mdb)
+        Publish(NewPartnerContract("P1", "K1"), "PR2", "Zone=B")
+        Publish(NewPartnerContract("P1", "K1"), "PR1", "Zone=A", "Days=3")
+        Publish(NewPartnerContract("P1", "K1"), "PR3")
 
         Dim full = PublishedTicket.Retrieve(catalog, "PR1", "CC1", "PC1", PersistenceDepthEnum.FullObjectTree, mdb)
         Assert.Equal({"T1", "C1", "G1"}, {full.TicketCode, full.TicketCompanyCode, full.PriceGroupCode})
@@ -181,7 +180,7 @@ Public Class CatalogueTests
     End Function
 
     ''' <summary>Partner C1/partner, contract C2/contract, credentials named after the contract.</summary>
-    Private Function Contract(partner As String, code As String) As GPartnerContract
+    Private Function NewPartnerContract(partner As String, code As String) As GPartnerContract
         Return New GPartnerContract With {.Partner_CompanyCode = S("C1"), .Partner_Code = S(partner), .Contract_CompanyCode = S("C2"), .Contract_Code = S(code),
             .ClientID = S("ID" & code), .Login = S("L" & code), .Password = S("W" & code)}
     End Function

@@ -2,7 +2,7 @@ Imports FendeVo.FENDEVOFollowUp
 Imports Xunit
 
 ''' <summary>
-''' Follow-up: finding orders with a GOrderFilter (J38) and writing and searching the audit log (J39).
+''' Follow-up: finding orders with a GOrderFilter and writing and searching the audit log.
 ''' Orders, contacts and attributes are stored through the library's own entity classes.
 ''' </summary>
 Public Class FollowUpTests
@@ -51,7 +51,7 @@ Public Class FollowUpTests
         b.CanceledOrderId.Value = "A100"
         b.AccountingDate.Value = #2024-03-12#
         Store(b)
-        Dim ticketLine = AddLine(b, "1", 5, 1, "", line:=Sub(l)
+        Dim ticketLine = AddLine(b, "1", 5, 1, "", adjust:=Sub(l)
                                                             l.OrderItemType = GOrderItem.OrderItemTypeEnum.EControlledTicket
                                                             l.OrderType = GDeclaration.EOrderType.ETicketReservation
                                                             l.ValidityStartDate.Value = #2024-04-01#
@@ -74,7 +74,7 @@ Public Class FollowUpTests
 
         Dim c = AddOrder("P1", "K1", "C300", #2024-03-15 18:30#, "")
         Store(c)
-        Dim errLine = AddLine(c, "1", 7, 1, "CB2B", line:=Sub(l) l.ErrorCode = 3)
+        Dim errLine = AddLine(c, "1", 7, 1, "CB2B", adjust:=Sub(l) l.ErrorCode = 3)
         Dim la As New GOrderItemAttribute
         la.Order_InternalRef.Value = errLine.Order_InternalRef.Value
         la.OrderItemID.Value = "1"
@@ -108,7 +108,7 @@ Public Class FollowUpTests
         Assert.True(o.AddNew(mdb, True))
     End Sub
 
-    Private Function AddLine(o As GOrder, id As String, price As Double, quantity As Integer, contact As String, Optional line As Action(Of GOrderItem) = Nothing) As GOrderItem
+    Private Function AddLine(o As GOrder, id As String, price As Double, quantity As Integer, contact As String, Optional adjust As Action(Of GOrderItem) = Nothing) As GOrderItem
         Dim oi As New GOrderItem
         oi.OrderItemID.Value = id
         oi.MainOrderItemID.Value = "0"
@@ -118,7 +118,7 @@ Public Class FollowUpTests
         oi.Quantity = quantity
         oi.OperationType = GDeclaration.EOperationType.ESale
         oi.OrderItemType = GOrderItem.OrderItemTypeEnum.EMerchandise
-        If line IsNot Nothing Then line(oi)
+        If adjust IsNot Nothing Then adjust(oi)
         Assert.True(o.AddNewOrderItem(oi, mdb, True))
         Return oi
     End Function

@@ -26,8 +26,8 @@ Public Module Library
         Environment.SetEnvironmentVariable("GPATH", GPath)
         Environment.SetEnvironmentVariable("G7PATH", G7Path)
         GGDta.DisconnectDB()
-        For Each flag In {"_bInit", "_bInitBase", "_bInitFromWebService", "_DSN"}
-            GetType(GGDta).GetField(flag, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).SetValue(Nothing, Nothing)
+        For Each fieldName In {"_bInit", "_bInitBase", "_bInitFromWebService", "_DSN"}
+            GetType(GGDta).GetField(fieldName, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).SetValue(Nothing, Nothing)
         Next
         GDataProxy.Reset()
         ' As in a new process, GGDta reads the library's message object (its constructor binds

@@ -1,7 +1,7 @@
 Imports FendeVo.FENDEVOPersist
 Imports Xunit
 
-''' <summary>Orders: store, read, update, cancel, delete, integrate (J28-J37).</summary>
+''' <summary>Orders: store, read, update, cancel, delete, integrate.</summary>
 Public Class OrderTests
     Implements IDisposable
 

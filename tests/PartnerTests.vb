@@ -1,4 +1,3 @@
-Imports System.IO
 Imports Xunit
 
 ''' <summary>Partners, their B2B links, contracts, sales check, cascade deletes and the sweep.</summary>

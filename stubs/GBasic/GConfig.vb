@@ -27,9 +27,8 @@ Namespace GBasic
 
         ''' <summary>The keys of a section, or Nothing when the file or the section is absent.</summary>
         Friend Function ReadSection(section As String) As Dictionary(Of String, String)
-            Dim sections = Load()
             Dim keys As Dictionary(Of String, String) = Nothing
-            sections.TryGetValue(section, keys)
+            Load().TryGetValue(section, keys)
             Return keys
         End Function
 
