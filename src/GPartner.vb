@@ -138,8 +138,8 @@ Public Class GPartner
         Return GGlobal.MPartnerContract.Delete(CompanyCode, Code, GCommit)
     End Function
     ''' <summary>
-    ''' When the lookup fails, a new empty collection is returned instead of the partly filled one,
-    ''' so callers never get Nothing or a partly filled list.
+    ''' When the lookup fails, a new empty collection is returned, so callers never get Nothing or a
+    ''' partly filled list.
     ''' </summary>
     Public Function GetB2Bs() As GCollectionGPartnerB2B
         Dim b2Bs As New GCollectionGPartnerB2B

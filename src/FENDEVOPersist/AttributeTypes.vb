@@ -4,7 +4,8 @@ Imports GData
 Namespace FENDEVOPersist
 ''' <summary>
 ''' A keyed, typed attribute of an order, an order line or a ticket. The Friend accessors give the
-''' stored type, text and image bytes. Key can only be set by subclasses, which do so in their constructors.
+''' stored type, text and image bytes. Key can only be set by subclasses, which do so in their
+''' constructors.
 ''' </summary>
 Public MustInherit Class AbstractAttribute
 

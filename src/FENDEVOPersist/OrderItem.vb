@@ -139,8 +139,8 @@ Namespace FENDEVOPersist
                 ticket.ValidFromSpecified = Not dbItem.ValidityStartDate.DateIsNull()
                 ticket.IsDepotTicket = dbItem.IsDepotTicket.Value
 
-                ' Emptied even when depth is not FullObjectTree, so a shallow load never shows ticket
-                ' entries.
+                ' Emptied even when depth is not FullObjectTree, so a shallow load never shows
+                ' ticket entries.
                 ticket.TicketItems.Clear()
                 If depth = PersistenceDepthEnum.FullObjectTree Then
                     Dim items As List(Of GTicketItem) = Nothing

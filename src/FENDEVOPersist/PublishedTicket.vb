@@ -8,8 +8,8 @@ Namespace FENDEVOPersist
 
         ''' <summary>
         ''' Returns Nothing when the contract has no ticket for this product, consumer category and
-        ''' price category. Properties are loaded only at depth FullObjectTree, otherwise Properties stays
-        ''' empty.
+        ''' price category. Properties are loaded only at depth FullObjectTree, otherwise Properties
+        ''' stays empty.
         ''' </summary>
         Public Shared Function Retrieve(catalog As CatalogDefinition, productId As String, consumerCategoryId As String, priceCategoryId As String, depth As PersistenceDepthEnum, mdb As GBasic.GMDB) As PublishedTicket
             Dim dbTicket As New GPublishedTicket()
